@@ -1,4 +1,4 @@
-using modLogger;
+using static xCore.modLogger;
 using System;
 using System.Net.Http;
 using System.Threading;

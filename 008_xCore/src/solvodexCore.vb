@@ -61,6 +61,7 @@ Public Module solvodexCore
     ''' Conditional formatstring F=Format S=String
     ''' </summary>
     <DebuggerStepThrough>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function F(format As String, ParamArray args() As Object) As String
         Dim s As String = format
         s = Replace(s, "{CR}", CR)
@@ -483,6 +484,17 @@ Public Module solvodexCore
         End Try
     End Sub
 
+    Public Function Base64ToImage(Base64 As String) As System.Drawing.Image
+        Try
+            Logger.Log("Enter")
+            Return System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Base64.Replace(" ", "+"))))
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, "")
+        Finally
+            Logger.Log("Exit")
+        End Try
+    End Function
+
     Public Function STX_ETX_LRC(Data() As Byte) As Byte()
         Dim iUpper = Data.GetUpperBound(0)
         If iUpper = -1 Then Return Data
@@ -717,7 +729,7 @@ Public Module solvodexCore
             Case PlatformID.MacOSX, PlatformID.Unix
                 Return {Environment.UserDomainName, Environment.UserName}.ToJoin("\")
             Case Else
-                Return Security.Principal.WindowsIdentity.GetCurrent().Name()
+                Return System.Security.Principal.WindowsIdentity.GetCurrent().Name()
         End Select
     End Function
 

@@ -16,6 +16,7 @@ Public Class solvodexDictionary
   Public Enum EnumListTypes
     Fields = 0
     Properties = 1
+    Unknown = 2
   End Enum
 
 #Region " PATTERNS "
@@ -306,7 +307,7 @@ Public Class solvodexDictionary
   Public Function ToClass(Of T)(Destination As T, NotFoundDestination As solvodexDictionary, ListType As EnumListTypes) As T
     Try
       Select Case ListType
-        Case EnumListTypes.Fields
+        Case EnumListTypes.Fields, EnumListTypes.Unknown
           Dim Fields As FieldInfo() = Destination.GetType.GetFields(BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Public)
           For Each Field In Fields
             If Field.IsNonSerialized Then Continue For
@@ -527,7 +528,7 @@ Public Class solvodexDictionary
   Public Shadows Function Add(Source As Object, ListType As EnumListTypes, Optional KeyPrefix As String = "") As solvodexDictionary
     Try
       Select Case ListType
-        Case EnumListTypes.Fields
+        Case EnumListTypes.Fields, EnumListTypes.Unknown
           Dim Fields As FieldInfo() = Source.GetType.GetFields(BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Public)
           For Each Field In Fields
             If Field.IsNonSerialized Then Continue For

@@ -23,6 +23,13 @@ Public Class xEnumAsInt
     Inherits System.Attribute
 End Class
 
+Public Class Exception_Info
+    Inherits Exception
+    Public Sub New(ByVal Message As String)
+        MyBase.New(Message)
+    End Sub
+End Class
+
 Public Class xDuplicateKeyException
     Inherits Exception
     Public Sub New(ByVal Message As String, ByVal InnerException As Exception)
@@ -75,7 +82,7 @@ Public Class solvodexException
         MyBase.New(Message, innerException)
 
         If innerException.GetType.ToString = Me.GetType.ToString Then
-            AdditionalTextToLog = IIfNotNull("", AdditionalTextToLog, " ") & DirectCast(innerException, solvodexException).AdditionalTextToLog
+            AdditionalTextToLog = IIfNotNull("", setAdditionalTextToLog, " ") & DirectCast(innerException, solvodexException).AdditionalTextToLog
         Else
             AdditionalTextToLog = setAdditionalTextToLog
         End If

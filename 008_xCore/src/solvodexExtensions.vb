@@ -320,7 +320,7 @@ Public Module solvodexExtensions
             Dim NumberChars As Integer = value.Length \ 2
             ReDim Result(NumberChars - 1)
             For i As Integer = 0 To NumberChars - 1
-                If Byte.TryParse(value.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber, Nothing, Result(i)) = False Then Return False
+                If Byte.TryParse(value.Substring(i * 2, 2), System.Globalization.NumberStyles.HexNumber, Nothing, Result(i)) = False Then Return False
             Next
         End If
         Return True
@@ -818,6 +818,7 @@ Public Module solvodexExtensions
         End Try
     End Function
 
+    <Extension()>
     Public Function xEnumParse(Type As Type, Name As String) As Object
         Return GetType(solvodexExtensions).GetMethod("xEnumParse", {GetType(String)}).MakeGenericMethod(Type).Invoke(Nothing, {Name})
     End Function
@@ -1195,6 +1196,7 @@ Public Module solvodexExtensions
         Return True
     End Function
 
+    <Extension()>
     Public Function ToDictionary(NVC As Collections.Specialized.NameValueCollection, Optional ErrorOnDuplicate As Boolean = False, Optional KeyToLower As Boolean = False) As solvodexDictionary
         If NVC.Count = 0 Then Return Nothing
         Dim myResult As New solvodexDictionary
@@ -1722,8 +1724,8 @@ Public Module solvodexExtensions
     ''' Converts string into secure string
     ''' </summary>
     <Extension()>
-    Public Function ToSecureString(ByRef value As String) As Security.SecureString
-        Dim myResult As New Security.SecureString()
+    Public Function ToSecureString(ByRef value As String) As System.Security.SecureString
+        Dim myResult As New System.Security.SecureString()
         For Each ch As Char In value.Trim 'Store the password string in SecureString
             myResult.AppendChar(ch)
         Next
@@ -1733,7 +1735,7 @@ Public Module solvodexExtensions
     End Function
 
     <Extension()>
-    Public Function ToUnsecureString(ByRef value As Security.SecureString) As String
+    Public Function ToUnsecureString(ByRef value As System.Security.SecureString) As String
         If value Is Nothing Then Return ""
         Dim Bstr As IntPtr = IntPtr.Zero
         Try 'Pointer pointing to string during conversion

@@ -1,5 +1,5 @@
 using Microsoft.VisualBasic;
-using modLogger;
+using static xCore.modLogger;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

@@ -13,7 +13,7 @@ Public Module EMV
 Function GetCharW(ByVal data() As Byte, ByVal startPosition As Integer, ByVal length As Integer) As String
     Dim sReturn As String = ""
     For i As Integer = startPosition To length + startPosition - 1
-        sReturn = sReturn & ToChrW(data(i))
+        sReturn = sReturn & ChrW(data(i))
     Next
     Return sReturn
 End Function
@@ -147,7 +147,7 @@ Module CreditCards
 Function CreditCardType(ByVal cardNumber As String) As EnumCardTypes
     Try
         ' check if the card is ebt
-        If solvodexValidate.CreditCard.ValidateCardNumber(cardNumber, "ebt") = "" Then
+        If solvodexValidate.CreditCard.CreditCard(cardNumber, "ebt") = "" Then
             Return xCore.EnumCardTypes.EBT
         End If
 

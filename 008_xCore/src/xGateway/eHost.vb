@@ -30,5 +30,6 @@ Namespace xCore.xGateway
         X1_L
         X1_L_STANDBY
         STG1_L
+        DL
     End Enum
 End Namespace

@@ -265,7 +265,7 @@ Namespace xCore.xGateway
 					Return xGatewayURL_DEV_API & path
 				Case eHost.TST_API
 					Return xGatewayURL_TST_API & path
-				Case eHost.CDN
+				Case eHost.CDN, eHost.DL
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
 						Return xGatewayURL_OB_CDN & path
 					Else

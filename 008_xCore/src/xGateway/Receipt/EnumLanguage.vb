@@ -1,0 +1,7 @@
+Namespace xCore.xGateway.Receipt
+    Public Enum EnumLanguage
+        English
+        Spanish
+        French
+    End Enum
+End Namespace
