@@ -8,7 +8,6 @@ Namespace xCore.xGateway.Report
         Public xResult As String
         Public xStatus As String
         Public xError As String
-        Public xRefNum As String
         ''' <summary>JSON rows, their names as in N.</summary>
         Public xReportData As String
 

@@ -17,9 +17,6 @@ Namespace xCore.xGateway.Transaction
         Public xBatch As String
         Public xSignature As String
 
-        Public Sub New()
-        End Sub
-
         ''' <summary>Known keys fill the fields, the others go to AdditionalParameters.</summary>
         Public Sub New(ByVal Data As solvodexDictionary)
             Data.ToClass(Me)
