@@ -4,7 +4,7 @@ using System.Windows.Forms;
 using System.Linq;
 using System;
 using System.Threading;
-using xCore.modLogger;
+using static xCore.modLogger;
 
 
 namespace IDTechDeviceAutoLoader
@@ -106,7 +106,7 @@ namespace IDTechDeviceAutoLoader
             {
                 StatusForm.AddStatusLine("A firmware update is available from " + CurVersion + " to " + KnownVersions.Last());
             }
-            else if (CurVersion != KnownVersions.LastOrDefault())
+            else if (CurVersion == KnownVersions.LastOrDefault())
             {
                 StatusForm.AddStatusLine("Firmware is up to date");
             }

@@ -1,6 +1,6 @@
 using System;
 using IDTechSDK;
-using xCore.modLogger;
+using static xCore.modLogger;
 
 namespace IDTechDeviceAutoLoader
 {
