@@ -186,14 +186,7 @@ Public Module solvodexCoreF
     End Function
 
     Public Function Base64ToImage(Base64 As String) As System.Drawing.Image
-        Try
-            Logger.Log("Enter")
-            Return System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Base64.Replace(" ", "+"))))
-        Catch ex As Exception
-            Throw Logger.LogException_LogOnly(ex, "")
-        Finally
-            Logger.Log("Exit")
-        End Try
+        Return solvodexCore.Base64ToImage(Base64)
     End Function
 
     Public Function ScreenWorkingArea() As System.Drawing.Rectangle
@@ -375,7 +368,7 @@ Public Module solvodexCoreF
 
         Dim Value As String = ""
 
-        ComboBoxKeyValuePairs.TryGetValue(solvodexDropDownBoxEx(Prompt, ComboBoxKeyValuePairs.Keys.ToArray, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, TopMost, True, False, FormWidth), Value)
+        CType(ComboBoxKeyValuePairs, Dictionary(Of String, String)).TryGetValue(solvodexDropDownBoxEx(Prompt, ComboBoxKeyValuePairs.Keys.ToArray, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, TopMost, True, False, FormWidth), Value)
 
         Return Nz(Value, "")
 
@@ -908,7 +901,7 @@ Public Module solvodexCoreF
                 Dim MyDictionary As solvodexDictionary _
                          = If(RemoveDefaultValues,
                               FilterDefaultValues,
-                              ToDictionary(Me))
+                              solvodexExtensions.ToDictionary(Me))
 
                 ReturnList.AddRange(MyDictionary.Select(Function(x) x.Key & Delimiter & x.Value))
 
