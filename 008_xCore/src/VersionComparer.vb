@@ -11,11 +11,11 @@ Public Class VersionComparer
         Dim YParts() As String = y.Split("."c)
 
         For i As Integer = 0 To XParts.Length - 1
-            If YParts.Length <= i Then Return -1
+            If YParts.Length <= i Then Return 1
             If CInt(XParts(i)) <> CInt(YParts(i)) Then Return CInt(XParts(i)) - CInt(YParts(i))
         Next
 
-        Return 0
+        Return XParts.Length.CompareTo(YParts.Length)
 
     End Function
 

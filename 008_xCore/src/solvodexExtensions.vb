@@ -778,7 +778,7 @@ Public Module solvodexExtensions
     Public Function XmlEscapeDecode(value As String) As String
         Try
             Dim myResult As String = value
-            XMLEscapeChars.ToList().ForEach(Sub(x) myResult = myResult.Replace(x.Value, x.Key))
+            XMLEscapeChars.Reverse.ToList().ForEach(Sub(x) myResult = myResult.Replace(x.Value, x.Key))
             Return myResult
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex)

@@ -82,7 +82,7 @@ Public Module xMask
             If Not CreditCard.DUKPT(DUKPT, True) Then Return DUKPT 'return original value instead because DUKPT format is invalid, so we don't want to reveal sensitive data to logs
 
             Dim ksn As String = Mid(DUKPT, 17)
-            Return MaskNumeric(Mid(DUKPT, 1, 17)) & ksn
+            Return MaskNumeric(Mid(DUKPT, 1, 16)) & ksn
         Catch ex As Exception
             Logger.LogException(ex, "")
             Return DUKPT 'Return original string
