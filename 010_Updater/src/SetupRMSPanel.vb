@@ -198,7 +198,7 @@ Public Class SetupRMSPanel
             Dim Hooks As RegistryKey = Registry.LocalMachine.OpenSubKey(Path, True)
             Dim HookCount As Integer = NzInt(Hooks.GetValue("Count"), 0)
 
-            Hooks.SetValue("Count", HookCount + 1, RegistryValueKind.String)
+            Hooks.SetValue("Count", CStr(HookCount + 1), RegistryValueKind.String)
             Dim Hook As RegistryKey = Registry.LocalMachine.CreateSubKey(Path & "\" & HookCount.ToString("000"))
             Hook.SetValue("HookType", HookType)
             Hook.SetValue("ObjectName", ObjectName)

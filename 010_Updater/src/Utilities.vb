@@ -48,7 +48,7 @@ Module Utilities
         Try
             Logger.Log("Enter")
 
-            Using NDPKeyHK As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "").OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\")
+            Using NDPKeyHK As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\")
                 For Each S_VersionKey In NDPKeyHK.GetSubKeyNames
 
                     If S_VersionKey.StartsWith("v") Then

@@ -202,7 +202,7 @@ Public Class frmInstaller
     Private Delegate Sub SetVal_Callback(ByVal MyButton As Button, ByVal PropertyName As Reflection.PropertyInfo, ByVal PropertyValue As Object)
     Private Sub SetPropertyVal(ByVal MyButton As Button, ByVal PropertyName As Reflection.PropertyInfo, ByVal PropertyValue As Object)
         'If Setting the value within another Thread 
-        If MyButton.InvokeRequired Then
+        If InvokeRequired Then
             Try
                 Me.Invoke(New SetVal_Callback(AddressOf SetPropertyVal), MyButton, PropertyName, PropertyValue)
             Catch ex As Exception
