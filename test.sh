@@ -10,7 +10,7 @@ mkdir -p tests/results
 rc=0
 for dll in tests/*/bin/Release/net48/*.Tests.dll; do
   name=$(basename "$dll" .dll)
-  xvfb-run -a mono "$runner" "$dll" -parallel none -noshadow -xml "tests/results/$name.xml" || rc=1
+  timeout 900 xvfb-run -a mono "$runner" "$dll" -parallel none -noshadow -xml "tests/results/$name.xml" || rc=1
 done
 python3 - tests/results/*.xml <<'PY'
 import sys, xml.etree.ElementTree as ET

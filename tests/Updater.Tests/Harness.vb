@@ -49,8 +49,8 @@ Friend Module Harness
             Domain.DoCallBack(AddressOf InDomain)
             Return New List(Of String)(CType(Domain.GetData("seen"), String()))
         Finally
+            ' Not unloaded: under Mono, unloading a domain whose timers still run can deadlock the test process.
             Environment.CurrentDirectory = OldDirectory
-            AppDomain.Unload(Domain)
         End Try
     End Function
 
