@@ -158,7 +158,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If ex.Status <> WebExceptionStatus.NameResolutionFailure Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -188,7 +188,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -216,7 +216,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     f.Invoke(True)
@@ -243,7 +243,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -292,7 +292,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -321,7 +321,7 @@ Public Module xWeb
                 ElseIf useAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & alternateIP)
                     Return f.Invoke(True)
@@ -412,7 +412,7 @@ Public Module xWeb
                 ElseIf useAlternateIp = True Then
                     Throw
                 Else
-                    If ex.Message.ToLower.StartsWith("the remote name could not be resolved:") = False Then Throw
+                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & alternateIp)
                     Return funcExecute(client, True)

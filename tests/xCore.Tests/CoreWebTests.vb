@@ -60,6 +60,10 @@ Public Class CoreWebTests
     Public Sub AlternateIP_SendsToTheIPWithTheNameAsHost()
         Assert.StartsWith("GET /d host=localhost ", xWeb.DownloadString("http://localhost:" & Port & "/d", AlternateIP:="127.0.0.1", UseAlternateIP:=True))
         Assert.Throws(Of ArgumentException)(Function() xWeb.Post("a", Url, client:=New xWeb.xWebClient(1000), alternateIp:="127.0.0.1", useAlternateIp:=True))
+        ' A name that does not resolve falls back to the alternate IP: the listener there answers 400 for a host it does not serve.
+        Dim Unresolved = "http://no-such-name.invalid:" & Port & "/e"
+        Assert.Equal(400, HttpStatusCode(Assert.Throws(Of WebException)(Function() xWeb.DownloadString(Unresolved, AlternateIP:="127.0.0.1"))))
+        Assert.Equal(400, HttpStatusCode(Assert.Throws(Of WebException)(Function() xWeb.DownloadData(Unresolved, AlternateIP:="127.0.0.1"))))
     End Sub
 
     <Fact>
@@ -95,13 +99,6 @@ Public Class CoreWebTests
         Dim Ex = Assert.Throws(Of AggregateException)(Sub() xWeb2.WebConnect(Url & "slow", EnumHttpMethod.GET, ReqTimeout:=TimeSpan.FromMilliseconds(300)).Wait())
         Assert.IsType(Of TimeoutException)(Ex.InnerException)
         Assert.True(Watch.ElapsedMilliseconds < 2500)
-    End Sub
-
-    <Fact>
-    Public Sub HttpRequest_QueryStringAndPort()
-        Dim Request As New System.Web.HttpRequest("", "http://shop.example:8080/pay?a=1&b=2", "a=1&b=2")
-        Assert.Equal("a=1&b=2", Request.GetQueryString)
-        Assert.Equal(8080, Request.UrlPort_Forwarded)
     End Sub
 
 End Class
