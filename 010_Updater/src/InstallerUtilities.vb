@@ -22,7 +22,7 @@ Public Module InstallerUtilities
     Public Function GetPCChargeSteps() As StepPanels.StepPanel()
         Dim steps As List(Of StepPanels.StepPanel) = GetBasicStartingSteps.ToList
         Dim downloadSelectionPanel = steps.Where(Function(p) TypeOf p Is DownloadSelectionPanel).Cast(Of DownloadSelectionPanel).FirstOrDefault
-        steps.Add(New InstallationCompletedPanel(downloadSelectionPanel, True, "paymentengineext.exe"))
+        steps.Add(New InstallationCompletedPanel(downloadSelectionPanel, True, "PaymentEngineExt.exe"))
 
         Return steps.ToArray
     End Function

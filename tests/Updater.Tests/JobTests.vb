@@ -189,7 +189,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_DalsafenPOSStopsThePOSAndStartsFQBAfterwards()
+    Public Sub U8_DalsafenPOSStopsThePOSAndStartsFQBAndPaymentFormAfterwards()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "DalsafenPOS")
         File.Copy("/bin/sleep", Path.Combine(Root, "dalsafenpos"))
         Using POS = Process.Start(New ProcessStartInfo("/bin/chmod", $"+x ""{Path.Combine(Root, "dalsafenpos")}"""))
@@ -198,7 +198,7 @@ Public Class JobTests
         Using POS = Process.Start(New ProcessStartInfo(Path.Combine(Root, "dalsafenpos"), "120") With {.UseShellExecute = False})
             Dim Seen = Run(Root, Path.Combine(Install, "Updater"), {"dalsafenpos"},
                            "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "DownloadingPanel.NextBtn",
-                           "InstallationCompletedPanel.RunProgramChkBox=off", "InstallationCompletedPanel.CancelFinishBtn=Finish")
+                           "InstallationCompletedPanel.CancelFinishBtn=Finish")
             Try
                 Assert.Empty(Seen)
                 Assert.True(POS.HasExited)
@@ -206,22 +206,24 @@ Public Class JobTests
                 If Not POS.HasExited Then POS.Kill()
             End Try
         End Using
-        Assert.True(WaitFor(Function() File.Exists(Path.Combine(Install, "ran.txt"))))
-        Assert.Equal("FQB.exe", File.ReadAllText(Path.Combine(Install, "ran.txt")).Trim)
+        Assert.True(WaitFor(Function() File.Exists(Path.Combine(Install, "ran.txt")) AndAlso File.ReadAllLines(Path.Combine(Install, "ran.txt")).Length = 2))
+        Assert.Equal({"FQB.exe", "paymentform.exe -dalsafenpos"}, File.ReadAllLines(Path.Combine(Install, "ran.txt")).Select(Function(L) L.Trim).OrderBy(Function(L) L))
     End Sub
 
     <Fact>
-    Public Sub U8_EmvZeroPutsThePaymentEngineShortcutOnTheDesktop()
-        Dim Root = NewRoot()
+    Public Sub U8_EmvZeroPutsThePaymentEngineShortcutOnTheDesktopAndStartsIt()
+        Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineEmvZero")
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Root)
-        Dim Seen = Run(Root, Path.Combine(Root, "PaymentEngineEmvZero", "Updater"), {"emvzero"},
+        Dim Seen = Run(Root, Path.Combine(Install, "Updater"), {"emvzero"},
                        "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "DownloadingPanel.NextBtn",
-                       "InstallationCompletedPanel.RunProgramChkBox=off", "InstallationCompletedPanel.CancelFinishBtn=Finish")
+                       "InstallationCompletedPanel.CancelFinishBtn=Finish")
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Nothing)
         Assert.Empty(Seen)
         Dim Link = File.ReadAllBytes(Path.Combine(Root, "Payment Engine.lnk"))
         Assert.Equal(&H65A, BitConverter.ToInt16(Link, &H40)) ' Ctrl+Alt (2 | 4) + Z
         Assert.Contains("C://PaymentEngineEmvZero/PaymentEngineExt.exe", Text.Encoding.Default.GetString(Link))
+        Assert.True(WaitFor(Function() File.Exists(Path.Combine(Install, "ran.txt"))))
+        Assert.Equal("PaymentEngineExt.exe -emvzero", File.ReadAllText(Path.Combine(Install, "ran.txt")).Trim)
     End Sub
 
     <Fact>
