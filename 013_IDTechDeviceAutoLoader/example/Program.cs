@@ -2,14 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Windows.Forms;
 using xCore;
 
 namespace IDTechDeviceAutoLoader.Example
 {
-    // Usage: IDTechDeviceAutoLoader.Example.exe augusta|vp3300|vp3300bt [load [cr|tab|none] | check | firmware | license <command hex>] [--emv <file>]
-    // Runs one operation of the chosen loader. It answers the windows as a user would: picks the postamble
-    // in the Augusta config window, then prints the status window's lines and closes it when the work is done.
+    // Usage: IDTechDeviceAutoLoader.Example.exe augusta|vp3300|vp3300bt [load | check | firmware | license <command hex>] [--emv <file>]
+    // Runs one operation of the chosen loader and prints whether it succeeded. The person running it answers the
+    // loader's windows: picks the postamble and presses Start in the Augusta window, then Close in the status window.
     // The reader is the simulated one of stubs/IDTechSDK: its state lives in the file named by IDTECH_SIM_READER
     // (made with defaults when missing: an Augusta in KB mode; write Type=VP3300 in it for a VP3300).
     static class Program
@@ -29,15 +28,11 @@ namespace IDTechDeviceAutoLoader.Example
                 case "vp3300": Loader = new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.AudioJack); break;
                 case "vp3300bt": Loader = new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.Bluetooth); break;
                 default:
-                    Console.Error.WriteLine("Usage: IDTechDeviceAutoLoader.Example.exe augusta|vp3300|vp3300bt [load [cr|tab|none] | check | firmware | license <command hex>] [--emv <file>]");
+                    Console.Error.WriteLine("Usage: IDTechDeviceAutoLoader.Example.exe augusta|vp3300|vp3300bt [load | check | firmware | license <command hex>] [--emv <file>]; answer the loader's windows by hand");
                     return 2;
             }
             var Operation = Args.Skip(1).FirstOrDefault()?.ToLower() ?? "load";
             var Option = Args.Skip(2).FirstOrDefault() ?? "";
-
-            var Timer = new Timer { Interval = 300 };
-            Timer.Tick += (s, e) => AnswerWindows(Option.ToLower());
-            Timer.Start();
 
             bool Succeeded;
             switch (Operation)
@@ -65,32 +60,8 @@ namespace IDTechDeviceAutoLoader.Example
                     Console.Error.WriteLine("Unknown operation " + Operation);
                     return 2;
             }
-            Timer.Stop();
             Console.WriteLine(Succeeded ? "Succeeded" : "Failed");
             return Succeeded ? 0 : 1;
-        }
-
-        private static void AnswerWindows(string Postamble)
-        {
-            foreach (var Form in Application.OpenForms.Cast<Form>().ToList())
-            {
-                if (Form is AugustaConfigForm Config && Config.Visible)
-                {
-                    Config.postambleCrRadioBtn.Checked = Postamble != "tab" && Postamble != "none";
-                    Config.postambleTabRadioBtn.Checked = Postamble == "tab";
-                    Console.WriteLine("Postamble: " + (Postamble == "" ? "cr" : Postamble));
-                    ((Button)Config.Controls.Find("startLoadBtn", true)[0]).PerformClick();
-                }
-                else if (Form is LoadStatusForm Status && Status.Visible)
-                {
-                    var CloseButton = (Button)Status.Controls.Find("CloseButton", true)[0];
-                    if (CloseButton.Enabled)
-                    {
-                        Console.WriteLine(Status.Controls.Find("StatusTextBox", true)[0].Text);
-                        CloseButton.PerformClick();
-                    }
-                }
-            }
         }
     }
 }

@@ -16,11 +16,8 @@ namespace IDTechDeviceAutoLoader
         private const int FIRMWARE_RESTART_SECONDS = 20;
 
         //Key serial identifiers (first 10 hex digits of the KSN) of the Belvilix encryption keys, and their names.
-        //The real identifiers are not in the code base: the entry below is a placeholder for them.
-        protected static readonly Dictionary<string, string> BelvilixIDTechKSIs = new Dictionary<string, string>
-        {
-            { "BE11000001", "BLX-1 (placeholder)" }
-        };
+        //The real identifiers are not in the code base, so the table is empty.
+        protected static readonly Dictionary<string, string> BelvilixIDTechKSIs = new Dictionary<string, string>();
 
         protected LoadStatusForm StatusForm { get; private set; }
 

@@ -27,6 +27,7 @@ namespace DeviceLoader.Tests
         private class VisibleAugusta : AugustaDeviceLoader
         {
             public LoadStatusForm Status { get { return StatusForm; } }
+            public static void AddBelvilixKey(string ksi, string name) { BelvilixIDTechKSIs[ksi] = name; }
         }
 
         private static SimulatedReader Reader(string type, string mode = "HID", string ksn = "FFFF9876543210E00001", string firmware = "v1.02.011")
@@ -102,6 +103,7 @@ namespace DeviceLoader.Tests
         [Fact]
         public void D1_AugustaLoad_ConfiguresReader()
         {
+            VisibleAugusta.AddBelvilixKey("BE11000001", "test key");
             var reader = Reader("Augusta", ksn: "BE110000010000E00001");
             var o = Run(() => new AugustaDeviceLoader(), l => l.Load(CAPKs, AIDs), "tab");
 
