@@ -186,7 +186,14 @@ Public Module solvodexCoreF
     End Function
 
     Public Function Base64ToImage(Base64 As String) As System.Drawing.Image
-        Return solvodexCore.Base64ToImage(Base64)
+        Try
+            Logger.Log("Enter")
+            Return System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Base64.Replace(" ", "+"))))
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, "")
+        Finally
+            Logger.Log("Exit")
+        End Try
     End Function
 
     Public Function ScreenWorkingArea() As System.Drawing.Rectangle

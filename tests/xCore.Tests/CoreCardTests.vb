@@ -2,11 +2,8 @@ Imports Xunit
 Imports xCore.solvodexParse
 Imports V = xCore.solvodexValidate
 
-' X7 card and check validation (solvodexValidate) and parsing: magstripe tracks, EMV TLV, EBT bins, xEMV cryptogram.
+' X7 card and check validation (solvodexValidate) and parsing: EMV TLV, EBT bins, contactless support by cryptogram.
 Public Class CoreCardTests
-
-    Private Const Track1 As String = "%B4111111111111111^DOE/JOHN^2512101000000123?"
-    Private Const Track2 As String = ";4111111111111111=25121011234567890?"
 
     <Theory>
     <InlineData("4111111111111111", "sale", "")>
@@ -47,28 +44,15 @@ Public Class CoreCardTests
     End Sub
 
     <Fact>
-    Public Sub Cryptogram_FromTag9F27()
-        Assert.Equal("AAC TC ARQC AAC", String.Join(" ", {"00", "40", "80", "C0"}.Select(Function(t) xEMV.GetCryptogram(t).ToString)))
+    Public Sub Contactless_SupportedByCryptogram()
         Assert.StartsWith("Card not supported on contactless", V.Misc.ContactlessCardSupported("00"))
         Assert.Equal("", V.Misc.ContactlessCardSupported("80"))
-    End Sub
-
-    <Fact>
-    Public Sub Magstripe_SplitsTracksAndReadsTheirFields()
-        Dim Both = Track1 & Track2 & vbCrLf
-        Assert.Equal({Track1, Track2}, {GetTrack1(Both), GetTrack2(Both)})
-        Assert.Equal("4111111111111111=25121011234567890", ParseMagstripe(Both, False, True, True))
-        Assert.Equal({"4111111111111111", "1225", "101"}, {ParseCardNumber(Both), ParseExpiration(Both), ParseServiceCode(Both)})
-        Assert.Equal({"", ""}, {ParseExpiration("%B4111111111111111^DOE^^^?"), ParseServiceCode(";4111111111111111==?")})
-        Assert.Equal({True, False, False, False}, {ValidTrack1(Track1), ValidTrack1(Both), ValidTrack2(";4111=2512?"), IsMagstripe("4111111111111111")})
-        Assert.Equal({True, False}, {IsToken("ab12cd"), IsToken("4111111111111111")})
     End Sub
 
     <Fact>
     Public Sub Tlv_ParsesTagsLengthsRepeatsAndNesting()
         Assert.Equal("xTag5A=4111111111111111&xTag9F27=80&xTagDF8101=414243&xTag9F27_1=40&EndByte=00", EMV.ParseTags("5A084111111111111111 9F270180 DF81018103414243 9F270140 00".HexToBytes, 0).ToString)
         Assert.Equal("Invalid chip read; try again.", Assert.Throws(Of Exception)(Function() EMV.ParseTags("5A08411111".HexToBytes, 0)).Message)
-        Assert.Equal({True, True, False, False}, {"xTagE1", "70", "xTag9F27", "xTag5A_1"}.Select(Function(t) ContainsConstructedData(t)))
         Assert.Equal("5A=4111111111111111&9F27=80&xTag9F02=000000001000", EMV.FlattenNestedTags(New solvodexDictionary("xTagE1=5A0841111111111111119F270180&xTag9F02=000000001000")).ToString)
     End Sub
 

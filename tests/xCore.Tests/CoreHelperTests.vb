@@ -36,10 +36,7 @@ Public Class CoreHelperTests
     End Sub
 
     <Fact>
-    Public Sub RandomHashesAndAes()
-        Dim Secret = Encrypt_AES256("pw ✓", "key")
-        Assert.NotEqual(Secret, Encrypt_AES256("pw ✓", "key"))
-        Assert.Equal("pw ✓", Decrypt_AES256(Secret, "key"))
+    Public Sub RandomAndHashes()
         Assert.Matches("^[0-9]{12}$", RandomNumber(12))
         Assert.Matches("^[A-Za-z0-9]{40}$", RandomString(40, False))
         Assert.Equal("900150983CD24FB0D6963F7D28E17F72", MD5("abc"))

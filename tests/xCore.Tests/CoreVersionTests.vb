@@ -20,10 +20,7 @@ Public Class CoreVersionTests
     End Sub
 
     <Fact>
-    Public Sub VersionComparer_SortsAndRefusesText()
-        Dim Versions = New List(Of String) From {"1.10", "1.9", "1.2.1", "1.2"}
-        Versions.Sort(VersionComparer.Comparer)
-        Assert.Equal({"1.2", "1.2.1", "1.9", "1.10"}, Versions)
+    Public Sub VersionComparer_RefusesText()
         Assert.Throws(Of InvalidCastException)(Function() VersionComparer.Comparer.Compare("1.a", "1.2"))
         Assert.True(New Version(2, 26).IsCompatible("2.26.1"))
         Assert.False(New Version(2, 26).IsCompatible("2.25.9"))

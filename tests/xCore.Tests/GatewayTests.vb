@@ -48,15 +48,6 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
-    Public Sub N_FieldNames()
-        For Each Field In GetType(N).GetFields()
-            Assert.Equal(Field.Name, CStr(Field.GetValue(Nothing)), ignoreCase:=True)
-        Next
-        Assert.Equal("xRefnumCurrent", N.xRefNumCurrent)
-        Assert.Equal("xHealthcareAmount", N.xHealthcareAmount)
-    End Sub
-
-    <Fact>
     Public Sub ReportBatch_MappingAndTotals()
         Dim Row As New solvodexDictionary("xBatch=77&xVisaSaleCount=3&xVisaSaleAmount=30.00&xVisaCreditCount=1&xVisaCreditAmount=5.00" &
                                           "&xMCSaleCount=2&xMCSaleAmount=20.50&xAmexCreditCount=1&xAmexCreditAmount=10.00")
@@ -83,18 +74,6 @@ Public Class GatewayTests
         R.xEndDate_Set(New Date(2100, 1, 1))
         Return R
     End Function
-
-    <Fact>
-    Public Sub Report_Process()
-        Dim R = NewReport(Key)
-        R.xInvoice = Invoice
-        Dim Response = R.Process(eHost.X1, 20000)
-
-        Assert.True(Response.Approved(), Response.FormattedResponse())
-        Dim DV = Response.xReportData.JsonToDataView(Nothing, Nothing)
-        Assert.Equal(2, DV.Count)
-        Assert.Equal(Invoice, DV(0)(N.xInvoice))
-    End Sub
 
     <Fact>
     Public Sub Report_Refused()

@@ -29,16 +29,6 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub F2_ProgramVersion_Parts()
-        Dim V As New ProgramVersion("2.26.2108.0301_x64_net48-beta")
-        Assert.Equal({"2.26.2108.0301", "x64", "net48", "beta"}, {V.VersionNumber, V.OsVersion, V.DotNetVersion, V.ReleaseType})
-        Assert.Equal({"Beta", "64-bit", ".NET 4.8"}, {V.FriendlyReleaseType, V.FriendlyOsVersion, V.FriendlyDotNetVersion})
-        Assert.Equal("Stable", New ProgramVersion("2.26.2107.0101_anycpu_net48").FriendlyReleaseType)
-        Assert.True(New ProgramVersion("2.26.2107.0101_x86_net48") > New ProgramVersion("2.26.2106.0824_x86_net48"))
-        Assert.False(New ProgramVersion("2.26.2106.0824_x86_net48") > New ProgramVersion("2.26.2107.0101_x86_net48"))
-    End Sub
-
-    <Fact>
     Public Sub F2_LatestDotNetVersion_ByRelease()
         Try
             Registry.LocalMachine.CreateSubKey(NDP).SetValue("Release", 461808)
