@@ -3,6 +3,7 @@
 # Ends with the line "N passed, N failed"; exits non-zero when a build or a test fails.
 set -uo pipefail
 cd "$(dirname "$0")"
+export LANG=en_US.UTF-8   # the US English culture the README tells users to run under
 dotnet build All.sln -c Release -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 [ -f stubs/start.sh ] && { bash stubs/start.sh || { echo "0 passed, 1 failed"; exit 1; }; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
