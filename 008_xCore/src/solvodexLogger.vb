@@ -54,6 +54,9 @@ Public Class solvodexLogger
         LoggingConfig.LoggingRules.Add(LoggingRule)
         LoggingRule = New NLog.Config.LoggingRule("*", modLogger.ToNLogLevel(LogLevel.Off), target) With {.Final = True}
         LoggingConfig.LoggingRules.Add(LoggingRule)
+        ' Each line is written at once, so nothing waits for NLog's flush at exit; under Mono that flush starts a timer
+        ' thread during Environment.Exit, which can deadlock the exit.
+        LogManager.AutoShutdown = False
         LogManager.Configuration = LoggingConfig
 
         MyLogger = LogManager.GetLogger(solvodexCore.ApplicationProductName)
