@@ -106,7 +106,7 @@ Public Class MethodContainer
     End Sub
 
     Private Sub DoWork(sender As Object, e As DoWorkEventArgs)
-        InvokeTryCatch(DirectCast(e.Argument, solvodexLogger))
+        e.Result = InvokeTryCatch(DirectCast(e.Argument, solvodexLogger))
     End Sub
 
 End Class
