@@ -186,6 +186,10 @@ Public NotInheritable Class xThreeByteAscii
         g.Save()
 
         bm.Save(FileName, ImageType)
+
+        p.Dispose()
+        g.Dispose()
+        bm.Dispose()
     End Sub
 
     ''' <summary> Draws the image. </summary>
@@ -219,6 +223,9 @@ Public NotInheritable Class xThreeByteAscii
 
         g.Save()
 
+        p.Dispose()
+        g.Dispose()
+
         Return bm
     End Function
 
@@ -243,13 +250,13 @@ Public NotInheritable Class xThreeByteAscii
             If _sigPtData.points(i).X = -1 AndAlso _sigPtData.points(i).Y = -1 Then Continue For
 
             If _sigPtData.points(i).X / sizeXRatio Mod 1 >= 0.5 Then
-                _sigPtData.points(i).X = CUShort(_sigPtData.points(i).X / sizeXRatio) + 1
+                _sigPtData.points(i).X = CUShort(Math.Floor(_sigPtData.points(i).X / sizeXRatio)) + 1
             Else
                 _sigPtData.points(i).X = CUShort(_sigPtData.points(i).X / sizeXRatio)
             End If
 
             If _sigPtData.points(i).Y / sizeYRatio Mod 1 >= 0.5 Then
-                _sigPtData.points(i).Y = CUShort(_sigPtData.points(i).Y / sizeYRatio) + 1
+                _sigPtData.points(i).Y = CUShort(Math.Floor(_sigPtData.points(i).Y / sizeYRatio)) + 1
             Else
                 _sigPtData.points(i).Y = CUShort(_sigPtData.points(i).Y / sizeYRatio)
             End If
