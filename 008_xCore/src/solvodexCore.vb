@@ -300,7 +300,7 @@ Public Module solvodexCore
     End Function
 
     Public Function GetFirstLine(Text As String) As String
-        Return Regex.Match(Text, "^(.*?)[\r\n]").Value
+        Return Regex.Match(Text, "^[^\r\n]*").Value
     End Function
 
     Public Function NormalizeCrLf(Text As String) As String
@@ -474,9 +474,10 @@ Public Module solvodexCore
         Try
             Logger.Log("Enter")
             Dim bytes() As Byte = Convert.FromBase64String(Base64)
-            Dim newFile As IO.FileStream = New IO.FileStream(FileName, If(Overwrite, IO.FileMode.Create, IO.FileMode.CreateNew))
-            newFile.Write(bytes, 0, bytes.Length)
-            newFile.Close()
+            Using newFile As IO.FileStream = New IO.FileStream(FileName, If(Overwrite, IO.FileMode.Create, IO.FileMode.CreateNew))
+                newFile.Write(bytes, 0, bytes.Length)
+                newFile.Close()
+            End Using
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "")
         Finally
