@@ -13,6 +13,10 @@ Public Class solvodexDictionary
   Inherits Dictionary(Of String, String)
   Implements IDisposable
 
+  Protected Sub New(info As SerializationInfo, context As StreamingContext)
+    MyBase.New(info, context)
+  End Sub
+
   Public Enum EnumListTypes
     Fields = 0
     Properties = 1
@@ -172,7 +176,7 @@ Public Class solvodexDictionary
     Try
       ToHTML = ""
       For Each KVP In Me
-        ToHTML &= F(Format, KVP.Key, KVP.Value)
+        ToHTML &= F(Format, HttpUtility.HtmlEncode(KVP.Key), HttpUtility.HtmlEncode(KVP.Value))
       Next
     Catch ex As Exception
       Throw Logger.LogException_LogOnly(ex, "")
@@ -424,7 +428,7 @@ Public Class solvodexDictionary
     Catch ex As Exception
       If ContainsKey(Key) AndAlso Me(Key) = Value Then
         Logger.Log(String.Format("Ignoring Duplicate Key Value Pair: {0} ({1})", Key, ex.Message) & Key)
-      ElseIf ex.Message.Contains("An item with the same key has already been added.") Then
+      ElseIf TypeOf ex Is ArgumentException AndAlso ContainsKey(Key) Then
         Logger.Log(String.Format("An item with the same key has already been added: {0}", Key))
         Throw New xDuplicateKeyException(F("{0} (Key: {1})", ex.Message, Key), ex)
       Else
@@ -537,7 +541,7 @@ Public Class solvodexDictionary
               Case GetType(Boolean), GetType(Integer), GetType(Decimal), GetType(Short), GetType(String), GetType(Long), GetType(Object), GetType(Date)
                 Add(KeyPrefix & Field.Name, Nz(FieldValue, ""))
               Case GetType(solvodexDictionary)
-                Add(DirectCast(FieldValue, solvodexDictionary), KeyPrefix)
+                If FieldValue IsNot Nothing Then Add(DirectCast(FieldValue, solvodexDictionary), KeyPrefix)
               Case Else
                 Select Case Field.FieldType.BaseType
                   Case GetType(MulticastDelegate) 'Events
@@ -550,7 +554,7 @@ Public Class solvodexDictionary
                   Case Else
                     If GetType(IymwDictionary).IsAssignableFrom(Field.FieldType) Then
                       Dim Item As IymwDictionary = DirectCast(FieldValue, IymwDictionary)
-                      Add(CObj(Item), Item.ListType, Field.Name & ".")
+                      If Item IsNot Nothing Then Add(CObj(Item), Item.ListType, KeyPrefix & Field.Name & ".")
                     ElseIf GetType(ISerializable).IsAssignableFrom(Field.FieldType) Then 'e.g. Point Class
                       If FieldValue Is Nothing Then
                         Add(KeyPrefix & Field.Name, "")
@@ -569,7 +573,7 @@ Public Class solvodexDictionary
             If PI.IsNonSerialized Then Continue For
             Dim FieldValue = PI.GetValue(Source, Nothing)
             Select Case PI.PropertyType
-              Case GetType(Boolean), GetType(Integer), GetType(Decimal), GetType(String), GetType(Long), GetType(Object), GetType(Date)
+              Case GetType(Boolean), GetType(Integer), GetType(Decimal), GetType(Short), GetType(String), GetType(Long), GetType(Object), GetType(Date)
                 Add(KeyPrefix & PI.Name, Nz(FieldValue, ""))
               Case GetType(solvodexDictionary)
                 If FieldValue IsNot Nothing Then Add(DirectCast(FieldValue, solvodexDictionary), KeyPrefix)
@@ -585,7 +589,7 @@ Public Class solvodexDictionary
                   Case Else
                     If GetType(IymwDictionary).IsAssignableFrom(PI.PropertyType) Then
                       Dim Item As IymwDictionary = DirectCast(FieldValue, IymwDictionary)
-                      Add(CObj(Item), Item.ListType, PI.Name & ".")
+                      If Item IsNot Nothing Then Add(CObj(Item), Item.ListType, KeyPrefix & PI.Name & ".")
                     ElseIf Not PI.PropertyType.FullName.StartsWith("System.Collections.Generic") AndAlso Not PI.PropertyType.FullName.StartsWith("System.Data.DataRelationCollection") Then
                       Select Case PI.PropertyType.Name.ToString
                         Case _
