@@ -36,6 +36,8 @@ Public Class GatewayTests
         Assert.Equal("12345", CalculatedBatchNumber(3, "12345"))
         Assert.Equal("12", CalculatedBatchNumber(-1, "12"))
         Assert.Equal("0", GetPlatformFromCalculatedBatch("12"))
+        Assert.Equal("0", GetPlatformFromCalculatedBatch("12345"))
+        Assert.Equal("12", GetPlatformFromCalculatedBatch("1200001"))
     End Sub
 
     <Fact>
@@ -114,10 +116,12 @@ Public Class GatewayTests
         Request.xCommandType = EnumCommandType.CC_Balance
         Assert.Equal("Command excluded: cc:balance", Assert.Throws(Of Exception)(Function() RequestFailedToConnect_Recovery(Request, Nothing, Date.Now, eHost.X1, Nothing)).Message)
 
-        ' INV1006's only row is voided
+        ' INV1006's only row is voided: every one of the 7 tries finds none
         Request.xInvoice = "INV1006"
         Request.xCommandType = EnumCommandType.CC_Sale
-        Assert.Equal("Rows (V): 0", Assert.Throws(Of Exception)(Function() RequestFailedToConnect_Recovery(Request, Nothing, New Date(2024, 3, 6, 9, 30, 0), eHost.X1, Nothing)).Message)
+        Dim Status As New List(Of String)
+        Assert.Equal("Recovery Attempts Failed", Assert.Throws(Of Exception)(Function() RequestFailedToConnect_Recovery(Request, Nothing, New Date(2024, 3, 6, 9, 30, 0), eHost.X1, AddressOf Status.Add)).Message)
+        Assert.Equal("Validating Transaction (7)...", Status.Last.Trim)
     End Sub
 
     <Fact>

@@ -404,7 +404,7 @@ Namespace xCore.xGateway
                             End Select
 
                     Catch ex As Exception
-                        Throw Logger.LogException_LogOnly(ex, "")
+                        Logger.LogException_LogOnly(ex, "")
                     End Try
                 Next
                 Throw New Exception("Recovery Attempts Failed")
@@ -565,12 +565,12 @@ Namespace xCore.xGateway
 		End Function
 
 		Public Function GetPlatformFromCalculatedBatch(ByVal BatchNumber As String) As String
-			If Len(BatchNumber) < 5 Then
+			If Len(BatchNumber) <= 5 Then
 				Return "0"
 			End If
 
 
-			Return BatchNumber.Substring(0, 1)
+			Return BatchNumber.Substring(0, Len(BatchNumber) - 5)
 		End Function
 
     End Module
