@@ -289,7 +289,7 @@ Public Module xLinq
                                                      Group Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of Integer)(Left_Column) Equals tempb.Field(Of Integer)(Right_Column) _
                                                      Into Group _
                                                      From temp_b In Group.DefaultIfEmpty() _
-                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray)).ToArray()
+                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)
@@ -327,7 +327,7 @@ Public Module xLinq
                                                      Group Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) _
                                                      Into Group _
                                                      From temp_b In Group.DefaultIfEmpty() _
-                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray)).ToArray()
+                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)
@@ -366,7 +366,7 @@ Public Module xLinq
 
             Final_DT.Columns.AddRange((From dc As DataColumn In Left_DT_Columns Where Right_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
 
-            Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) Select a.ItemArray.Concat(tempb.ItemArray).ToArray()
+            Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) Select a.ItemArray.Concat(tempb.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False)).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)

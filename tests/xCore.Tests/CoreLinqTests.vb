@@ -46,6 +46,12 @@ Public Class CoreLinqTests
         Dim Towns = Table("ref", GetType(String), "town", "B", "Rome")
         Assert.Equal({"A|Ann|-|-", "B|Bob|B|Rome"}, Rows(Codes.LeftJoin_StringField(Towns, "code", "ref").AsEnumerable))
         Assert.Equal({"B|Bob|B|Rome"}, Rows(Codes.Join_StringField(Towns, "code", "ref").AsEnumerable))
+        ' a column named alike on both sides is kept once, from the left
+        Dim Places = Table("id", GetType(Integer), "city", 1, "Oslo")
+        Assert.Equal({"1|Ann|Oslo", "2|Bob|-"}, Rows(People.LeftJoin(Places, "id", "id").AsEnumerable))
+        Dim Refs = Table("code", GetType(String), "town", "B", "Rome")
+        Assert.Equal({"A|Ann|-", "B|Bob|Rome"}, Rows(Codes.LeftJoin_StringField(Refs, "code", "code").AsEnumerable))
+        Assert.Equal({"B|Bob|Rome"}, Rows(Codes.Join_StringField(Refs, "code", "code").AsEnumerable))
         Assert.Equal("Missing Column: nope", Assert.Throws(Of Exception)(Function() People.LeftJoin(Cities, "nope", "cust_id")).Message)
     End Sub
 
