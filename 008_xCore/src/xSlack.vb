@@ -54,7 +54,7 @@ Public Module xSlack
         Catch ex As Exception
             Logger.Log(String.Format("Slack Subject: {0}  Message: {1}", Subject_Username, Text))
             Call Logger.LogException_LogOnly(ex, "")
-            Return True 'Pretend everything is fine.
+            Return False
         End Try
 
     End Function

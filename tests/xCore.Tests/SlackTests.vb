@@ -39,7 +39,7 @@ Public Class SlackTests
     Public Sub RefusedPost()
         Dim BadHook As New xSlack.SlackHook("https://hooks.slack.com/services/none")
         Assert.False(xSlack.TrySendMessage(BadHook, "xCore.Tests", "lost", Color.Red))
-        Assert.True(xSlack.TrySendMessage(BadHook, "xCore.Tests", "lost")) ' the plain message pretends all went well
+        Assert.False(xSlack.TrySendMessage(BadHook, "xCore.Tests", "lost"))
         Assert.False(xSlack.TrySendMessage(Nothing, "xCore.Tests", "lost", Color.Red))
     End Sub
 
