@@ -250,7 +250,7 @@ Public Module xWeb
                 End If
             End Try
 
-        Catch ex As WebException When WebEx <> False
+        Catch ex As WebException When WebEx <> False AndAlso ex.Response IsNot Nothing
             Return GetResponseString(ex)
         Catch ex As Exception
             Logger.LogException_LogOnly(ex)
