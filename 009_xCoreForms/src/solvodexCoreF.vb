@@ -20,6 +20,9 @@ Public Module solvodexCoreF
     Private MyLatestStableVersion As String = ""
     Private MyLatestDotNetVersion As String = ""
 
+    Private MyLastDailyT1 As String = ""
+    Private ReadOnly MyDailyIDLock As New Object
+
     Public Function NzAmericanDate(Value As Object) As String
         Dim InputDate As String = Nz(Value, "").Trim
 
@@ -42,7 +45,7 @@ Public Module solvodexCoreF
     Public Function CSVToDataTable(FullFilePath As String, RemoveFirstLine As Boolean, AppendExtraFieldsToLast As Boolean) As DataTable
 
         Dim FullCSVData As String = System.IO.File.ReadAllText(FullFilePath)
-        If FullCSVData.Substring(0, 2) = vbCrLf Then FullCSVData = FullCSVData.Substring(2)
+        If FullCSVData.StartsWith(vbCrLf, StringComparison.Ordinal) Then FullCSVData = FullCSVData.Substring(2)
 
         FullCSVData = NormalizeCrLf(FullCSVData)
 
@@ -202,7 +205,7 @@ Public Module solvodexCoreF
 
     Public Function PointsToBitmap(Points As String) As Drawing.Bitmap
         Try
-            Dim pen As New Drawing.Pen(Drawing.Color.Black, 2)
+            Using pen As New Drawing.Pen(Drawing.Color.Black, 2)
             Dim BotmapWidth As Int32 = 100
             Dim BotmapHeight As Int32 = 100
 
@@ -221,7 +224,7 @@ Public Module solvodexCoreF
             Next
 
             Dim Bm As New Drawing.Bitmap(BotmapWidth + 1, BotmapHeight + 1)
-            Dim Gr As Drawing.Graphics = Drawing.Graphics.FromImage(Bm)
+            Using Gr As Drawing.Graphics = Drawing.Graphics.FromImage(Bm)
             Gr.Clear(System.Drawing.Color.White)
 
             Dim aingArray As New List(Of System.Drawing.Point)()
@@ -241,8 +244,10 @@ Public Module solvodexCoreF
 
                 End If
             Next Pt
+            End Using
 
             Return Bm
+            End Using
 
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "")
@@ -443,7 +448,7 @@ Public Module solvodexCoreF
                     End If
 
 
-                    If NewValue > MaxAmount Then
+                    If MaxAmount <> Nothing AndAlso NewValue > MaxAmount Then
                         Throw New Exception(F("Invalid Amount (Maximum: {0})", MaxAmount))
                     End If
 
@@ -481,7 +486,15 @@ Public Module solvodexCoreF
     Public Function GetDailyUniqueID() As String
 
         '* Time portion.
-        Dim T1 As String = (NowLambda().Subtract(TodayLambda()).TotalSeconds * 10).ToString("000000")
+        Dim T1 As String
+        SyncLock MyDailyIDLock
+            T1 = (NowLambda().Subtract(TodayLambda()).TotalSeconds * 10).ToString("000000")
+            Do While T1 = MyLastDailyT1
+                Thread.Sleep(10)
+                T1 = (NowLambda().Subtract(TodayLambda()).TotalSeconds * 10).ToString("000000")
+            Loop
+            MyLastDailyT1 = T1
+        End SyncLock
         Dim T2 As String = xRight(Thread.CurrentThread.ManagedThreadId.ToString, 1)
 
         Return T1 & T2
