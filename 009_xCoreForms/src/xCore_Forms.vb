@@ -10,8 +10,9 @@ Public Module modGenericHttpRequest
         oGReq.Headers = Request.Headers.ToDictionary(False, False)
         Try
             oGReq.QueryString = Request.GetQueryString()
-        Catch
+        Catch ex As Exception
             oGReq.QueryString = ""
+            oGReq.Errors.Add("QueryString", ex)
         End Try
 
         oGReq.Path = Request.Path
