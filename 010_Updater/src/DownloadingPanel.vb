@@ -135,7 +135,7 @@ Public Class DownloadingPanel
             Next
 
             If Utilities.ShouldBackupExistingFiles(Program.Name, Program.InstallDirectory) AndAlso _
-               Directory.EnumerateFiles(Program.InstallDirectory).Where(Function(x) x <> "version.txt").Count > 0 Then
+               Directory.EnumerateFiles(Program.InstallDirectory).Where(Function(x) Path.GetFileName(x) <> "version.txt").Count > 0 Then
                 UpdateDownloadProgress(5, "Backing Up Existing Files...")
                 AddDownloadInfo("Backing up existing files")
 
@@ -180,7 +180,7 @@ Public Class DownloadingPanel
     ''' <exception cref="Exception">When the zip file could not be located</exception>
     Private Function GetFileNamesInZip(ZipLocation As String) As IEnumerable(Of String)
         Dim FileList As New List(Of String)
-        If Not Directory.Exists(Program.InstallDirectory) Then
+        If Not File.Exists(ZipLocation) Then
             Throw New Exception(Convert.ToString("Could not find zip file at (") & ZipLocation & ")")
         End If
 
