@@ -53,17 +53,20 @@ Module Utilities
 
                     If S_VersionKey.StartsWith("v") Then
 
-                        Dim NDPVerKeyHK As Microsoft.Win32.RegistryKey = NDPKeyHK.OpenSubKey(S_VersionKey)
+                        Using NDPVerKeyHK As Microsoft.Win32.RegistryKey = NDPKeyHK.OpenSubKey(S_VersionKey)
                         Dim S_NDPVersion As String = ""
 
                         ' Look for v4 CLR version
                         For Each S_Profile In NDPVerKeyHK.GetSubKeyNames
-                            S_NDPVersion = Nz(NDPVerKeyHK.OpenSubKey(S_Profile).GetValue("Version", ""), "")
+                            Using NDPProfileKeyHK As Microsoft.Win32.RegistryKey = NDPVerKeyHK.OpenSubKey(S_Profile)
+                                S_NDPVersion = Nz(NDPProfileKeyHK.GetValue("Version", ""), "")
+                            End Using
 
                             If S_NDPVersion.StartsWith("4") Then
                                 Return True
                             End If
                         Next
+                        End Using
 
                     End If
                 Next
@@ -339,6 +342,7 @@ Module Utilities
                 F("TypeLib\{0}", Guid), True)
 
             If RK_TypeLib_CR IsNot Nothing Then
+                RK_TypeLib_CR.Close()
                 Dim RK_TypeLib_Base_CR = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("TypeLib", True)
 
                 'Remove the whole type lib subkey, all versions included
@@ -350,6 +354,7 @@ Module Utilities
                 RK_TypeLib_CR = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey( _
                     F("Wow6432Node\TypeLib\{0}", Guid), True)
                 If RK_TypeLib_CR IsNot Nothing Then
+                    RK_TypeLib_CR.Close()
                     Dim RK_TypeLib_Base_CR = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Wow6432Node\TypeLib", True)
                     RK_TypeLib_Base_CR.DeleteSubKeyTree(Guid)
                     RK_TypeLib_Base_CR.Close()
@@ -360,6 +365,7 @@ Module Utilities
                 F("SOFTWARE\Classes\TypeLib\{0}", Guid), True)
 
             If RK_TypeLib IsNot Nothing Then
+                RK_TypeLib.Close()
                 Dim RK_TypeLib_Base = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\TypeLib", True)
 
                 RK_TypeLib_Base.DeleteSubKeyTree(Guid)
@@ -370,6 +376,7 @@ Module Utilities
                 RK_TypeLib = Microsoft.Win32.Registry.LocalMachine.OpenSubKey( _
                     F("SOFTWARE\Classes\Wow6432Node\TypeLib\{0}", Guid), True)
                 If RK_TypeLib IsNot Nothing Then
+                    RK_TypeLib.Close()
                     Dim RK_TypeLib_Base = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\Wow6432Node\TypeLib", True)
 
                     RK_TypeLib_Base.DeleteSubKeyTree(Guid)
@@ -388,6 +395,7 @@ Module Utilities
             Dim RK_CLSID = Microsoft.Win32.Registry.LocalMachine.OpenSubKey( _
                 F("SOFTWARE\Classes\CLSID\{0}", Guid), True)
             If RK_CLSID IsNot Nothing Then
+                RK_CLSID.Close()
                 Dim RK_CLSID_Base = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID", True)
 
                 RK_CLSID_Base.DeleteSubKeyTree(Guid)
@@ -398,6 +406,7 @@ Module Utilities
                 RK_CLSID = Microsoft.Win32.Registry.LocalMachine.OpenSubKey( _
                     F("SOFTWARE\Wow6432Node\Classes\CLSID\{0}", Guid), True)
                 If RK_CLSID IsNot Nothing Then
+                    RK_CLSID.Close()
                     Dim RK_CLSID_Base = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Classes\CLSID", True)
 
                     RK_CLSID_Base.DeleteSubKeyTree(Guid)
@@ -411,6 +420,7 @@ Module Utilities
                 RK_CLSID = keyLocalMachine32bit.OpenSubKey( _
                     F("SOFTWARE\Classes\CLSID\{0}", Guid), True)
                 If RK_CLSID IsNot Nothing Then
+                    RK_CLSID.Close()
                     Dim RK_CLSID_Base = keyLocalMachine32bit.OpenSubKey("SOFTWARE\Classes\CLSID", True)
 
                     RK_CLSID_Base.DeleteSubKeyTree(Guid)
@@ -423,6 +433,7 @@ Module Utilities
                 RK_CLSID = keyClassesRoot32bit.OpenSubKey( _
                     F("Wow6432Node\CLSID\{0}", Guid), True)
                 If RK_CLSID IsNot Nothing Then
+                    RK_CLSID.Close()
                     Dim RK_CLSID_Base = keyClassesRoot32bit.OpenSubKey("Wow6432Node\CLSID", True)
 
                     RK_CLSID_Base.DeleteSubKeyTree(Guid)
