@@ -14,6 +14,7 @@ Public Class frmInstaller
     Private MyFormClosed As Boolean = False
     Private AskToCancel As Boolean = True
     Private ChangeListener As Task
+    Private StepDirection As Integer = 1
 #End Region
 #Region "Properties"
 
@@ -74,7 +75,9 @@ Public Class frmInstaller
     Public Sub NavigateBack()
         CurrentStepPanel.Controls.Remove(CurrentStep)
         CurrentStepNumber -= 1
+        StepDirection = -1
         DisplayCurrentStepPanel()
+        StepDirection = 1
     End Sub
 
     Private Sub DisplayCurrentStepPanel()
@@ -83,7 +86,7 @@ Public Class frmInstaller
                 NavigateToLastStep()
                 Exit Sub
             Else
-                CurrentStepNumber += 1
+                CurrentStepNumber += StepDirection
             End If
         Loop
 
