@@ -55,7 +55,7 @@ Module modUpdater
                 If InUpdaterDirectory Then
                     Dim temppath As String = Path.Combine(Path.GetTempPath(), Path.GetFileName(Application.ExecutablePath).ToLower())
                     File.Copy(Application.ExecutablePath, temppath, True)
-                    Process.Start(temppath, e.CommandLine.ToArray.ToJoin(" "))
+                    Process.Start(temppath, e.CommandLine.Select(Function(a) """" & a & If(a.EndsWith("\"), "\", "") & """").ToArray.ToJoin(" "))
                     Environment.Exit(0)
                 End If
                 Dim filesToDownload = GetFilesToDownload(e.CommandLine(0))
@@ -348,7 +348,7 @@ Module modUpdater
     Friend Sub AddBBPCertificate()
         Try
             Logger.Log("Enter")
-            Dim cert As New X509Certificate2(BB_PFX(), PFX, X509KeyStorageFlags.MachineKeySet)
+            Dim cert As New X509Certificate2(BB_PFX(), PFX, X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
             Dim store As New X509Store(StoreLocation.LocalMachine)
             store.Open(OpenFlags.ReadWrite)
             store.Add(cert)

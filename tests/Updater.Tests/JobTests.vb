@@ -56,7 +56,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub U2_RelaunchesFromTheTempFolder()
-        Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentForm"), Exe = Path.Combine(Install, "Updater"), Temp = Path.Combine(Root, "tmp")
+        Dim Root = NewRoot(), Install = Path.Combine(Root, "Payment Form"), Exe = Path.Combine(Install, "Updater"), Temp = Path.Combine(Root, "tmp")
         Directory.CreateDirectory(Exe)
         Directory.CreateDirectory(Temp)
         File.Copy(Path.Combine(Bin, "updater.exe"), Path.Combine(Exe, "updater.exe"))
