@@ -684,6 +684,7 @@ namespace Augusta_config
             }
 
             IDT_Device.softwareControlMSRLED = !firmwareControlMSRLED;
+            IDT_Device.softwareControlICCLED = !firmwareControlICCLED;
             return ret;
         }
 
@@ -870,6 +871,10 @@ namespace Augusta_config
             else if ((tempResult & 0x03) == 0x01)
             {
                 msr = true; icc = false;
+            }
+            else if ((tempResult & 0x03) == 0x02)
+            {
+                msr = false; icc = true;
             }
             else if ((tempResult & 0x03) == 0x03)
             {
