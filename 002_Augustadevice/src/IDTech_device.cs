@@ -251,6 +251,7 @@ namespace Augusta_device
             if (e.TransferSize > 0 && e.Transferred == e.TransferSize)
             {
                 IDT_Device.sendFirmwareUpdateCallback(transferType, null, RETURN_CODE.RETURN_CODE_DO_WAITING_FIRMWARE_APPLY, transferIP);
+                tftpClock = DateTime.Now.AddSeconds(30);
 
                 while (DateTime.Now < tftpClock)
                 {
@@ -522,7 +523,9 @@ namespace Augusta_device
                 return Common.getIDGError(response[9], response[11 + offset]);
             else
             {
-                Profile.getComm(IDT_Device.getDeviceType(), IDT_Device.getConnectionType(), "");
+                IDTechComm comm = Profile.getComm(IDT_Device.getDeviceType(), IDT_Device.getConnectionType(), "");
+                if (comm != null)
+                    comm.enablePassthrough = enablePassThrough;
             }
             return ret;
         }
@@ -646,7 +649,7 @@ namespace Augusta_device
             //empty a data buffer preserving device behavior on non burst libraries 
             if (ret == RETURN_CODE.RETURN_CODE_DO_SUCCESS )
             {
-                if ((response[11 + offset] == (byte)0x0b))
+                if (response.Length > 11 + offset && response[11 + offset] == (byte)0x0b)
                 {
                     commandBytes = Common.grsiP2Command(0x03, 0x00);
                     IDTechComm.sendCommand(commandBytes, ref response, true, "");
@@ -655,6 +658,9 @@ namespace Augusta_device
 
             if (response.Length == 1 && response[0] == 0x00)
                 return RETURN_CODE.RETURN_CODE_ERROR_MOD_TYPE;
+
+            if (response.Length < 12 + offset)
+                return RETURN_CODE.RETURN_CODE_ERROR_DEVICE_RESPONSE;
 
             if (response[11 + offset] != 0x00 && response[11 + offset] != 0x23)
                 return Common.getIDGError(response[9], response[11 + offset]);
@@ -722,7 +728,7 @@ namespace Augusta_device
             {
                 byte[] data = new byte[response[12 + offset] * 256 + response[13 + offset] - 1];
                 Array.Copy(response, 15 + offset, data, 0, data.Length);
-                IDTTransactionData.setTransactionAttributes(response[14], ref results, (byte)0x00);
+                IDTTransactionData.setTransactionAttributes(response[14 + offset], ref results, (byte)0x00);
                 if (IDT_Device.allowEncrypt)
                 {
                     for (int i = 0; i < data.Length; i++)
@@ -1425,7 +1431,7 @@ namespace Augusta_device
                 appData4[0] = (byte)((testInt >> 0) & 0xff);
                 appData4[1] = (byte)((testInt >> 8) & 0xff);
                 appData4[2] = (byte)((testInt >> 16) & 0xff);
-                appData4[3] = (byte)((testInt >> 0) & 0xff);
+                appData4[3] = (byte)((testInt >> 24) & 0xff);
 
                 Array.Copy(firmwareFile, fileIndex, appData4, 4, 1024);
 
@@ -1560,7 +1566,7 @@ namespace Augusta_device
                     IDT_Device.setDeviceType(type, Constype, currProtocol, "");
                 }
             }
-            else if (response[0] == 0x15 && response[1] != 0x50 && response[2] != 0x32)
+            else if (response[0] == 0x15 && (response[1] != 0x50 || response[2] != 0x32))
             {
                 IDT_Device.sendFirmwareUpdateCallback(IDT_DEVICE_Types.IDT_DEVICE_KINGFISHER, fileInfo, (RETURN_CODE)(response[1] * 256 + response[2]), ip);
                 if (currentComm != null)
@@ -1730,7 +1736,7 @@ namespace Augusta_device
                 appData4[1] = (byte)((testInt >> 0) & 0xff);
                 appData4[2] = (byte)((testInt >> 8) & 0xff);
                 appData4[3] = (byte)((testInt >> 16) & 0xff);
-                appData4[4] = (byte)((testInt >> 0) & 0xff);
+                appData4[4] = (byte)((testInt >> 24) & 0xff);
                 Array.Copy(firmwareFile, fileIndex, appData4, 5, procType);
 
                 ret = IDTechComm.sendCommand(appData4, ref response, true, "");
@@ -1831,7 +1837,7 @@ namespace Augusta_device
             if (ret == RETURN_CODE.RETURN_CODE_ERROR_MOD_TYPE)
             {
                 IDTechComm.forceResetUSBBus();
-                ret = IDTechComm.sendCommand(appData4, ref response, true, "");
+                ret = IDTechComm.sendCommand(appData, ref response, true, "");
             }
             if (ret != RETURN_CODE.RETURN_CODE_DO_SUCCESS)
             {
@@ -2581,7 +2587,7 @@ namespace Augusta_device
                     offset = 1;
                 }
             }
-            if (response[11 + offset] == 0x00 || response[11] == 0x63)
+            if (response.Length > 11 + offset && (response[11 + offset] == 0x00 || response[11 + offset] == 0x63))
                 ret = RETURN_CODE.RETURN_CODE_DO_SUCCESS;
             else
             {
@@ -2599,7 +2605,7 @@ namespace Augusta_device
             IDTechComm comm = Profile.getComm(IDT_Device.getDeviceType(), IDT_Device.getConnectionType(), ip);
             if (comm == null)
                 return RETURN_CODE.RETURN_CODE_ERROR_DEVICE_ON;
-            return classDict(ip).device_controlLED(indexLED, control, intervalOn = 500, intervalOff = 500, ip, comm);
+            return classDict(ip).device_controlLED(indexLED, control, intervalOn, intervalOff, ip, comm);
         }
 
         private RETURN_CODE device_controlLED(byte indexLED, byte control, int intervalOn = 500, int intervalOff = 500, string ip = "", IDTechComm comm = null)
@@ -4840,9 +4846,11 @@ namespace Augusta_device
 
                 byte[] byteArray = Encoding.UTF8.GetBytes(postData);
                 webRequest.ContentLength = byteArray.Length;
-                StreamWriter _strmWriter = new StreamWriter(webRequest.GetRequestStream());
-                _strmWriter.Write(postData);
-                _strmWriter.Flush();
+                using (StreamWriter _strmWriter = new StreamWriter(webRequest.GetRequestStream()))
+                {
+                    _strmWriter.Write(postData);
+                    _strmWriter.Flush();
+                }
                 using (var reader1 = new StreamReader(webRequest.GetResponse().GetResponseStream()))
                 {
                     var objText = reader1.ReadToEnd().ToUpper();
