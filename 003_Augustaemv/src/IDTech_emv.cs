@@ -1712,10 +1712,16 @@ namespace Augusta_emv
                 if ((response.Length == 3) || (response.Length == 6) || (response.Length == 7))
                 {
                     if (response[0] == IDTechSDK.Constants.NAK)
+                    {
+                        IDTechSDK.Profile.resumeListen(comm);
                         return (IDTechSDK.RETURN_CODE)((response[1] << 8) + response[2]);
+                    }
                 }
                 if (response.Length == 2 && response[0] == IDTechSDK.Constants.NAK)
+                {
+                    IDTechSDK.Profile.resumeListen(comm);
                     return (IDTechSDK.RETURN_CODE)(0xBB00 + response[1]);
+                }
 
                 IDTechSDK.Profile.resumeListen(comm);
 
@@ -1870,7 +1876,7 @@ namespace Augusta_emv
 
             if (!tags72.TryGetValue("9F02", out tagValue))
             {
-                string[] parts72 = amount.ToString().Split(seperator);
+                string[] parts72 = amount.ToString(System.Globalization.CultureInfo.InvariantCulture).Split(seperator);
                 char[] cents72 = new char[0];
                 if (parts72.Length == 2)
                     cents72 = parts72[1].ToCharArray();
@@ -1909,7 +1915,7 @@ namespace Augusta_emv
             }
             if (!tags72.TryGetValue("9F03", out tagValue))
             {
-                string[] parts72 = amtOther.ToString().Split(seperator);
+                string[] parts72 = amtOther.ToString(System.Globalization.CultureInfo.InvariantCulture).Split(seperator);
                 char[] cents72 = new char[0];
                 if (parts72.Length == 2)
                     cents72 = parts72[1].ToCharArray();
@@ -2571,7 +2577,12 @@ namespace Augusta_emv
                 if ((response81.Length == 3) || (response81.Length == 6) || (response81.Length == 7))
                 {
                     if (response81[0] == IDTechSDK.Constants.NAK)
+                    {
+                        if (comm81 != null)
+                            comm81.processingEMV = false;
+                        IDTechSDK.Profile.resumeListen(comm81_1);
                         return (IDTechSDK.RETURN_CODE)((response81[1] << 8) + response81[2]);
+                    }
                 }
 
                 if (comm81 != null)
