@@ -259,7 +259,7 @@ namespace Augusta_lcd
                     responseData[11 + buffOff]);
             }
 
-            if (responseData.Length > 15)
+            if (responseData.Length > 16)
             {
                 byte[] ret_byte = new byte[responseData.Length - 17];
                 Array.Copy(responseData, 16, ret_byte, 0, ret_byte.Length);
@@ -749,7 +749,7 @@ namespace Augusta_lcd
             {
                 buffOff = 1;
             }
-            if (responseData[(11 + buffOff)] != 0x00)
+            if ((responseData.Length > (11 + buffOff)) && (responseData[(11 + buffOff)] != 0x00))
             {
                 return Common.getIDGError(responseData[9], responseData[(11 + buffOff)]);
             }
@@ -772,7 +772,7 @@ namespace Augusta_lcd
                         strOffset++;
                     }
                     byte[] ret_byte = new byte[strOffset - 18];
-                    Array.Copy(responseData, 18 + buffOff, ret_byte, 0, ret_byte.Length);
+                    Array.Copy(responseData, 18, ret_byte, 0, ret_byte.Length);
                     screenName = Encoding.UTF8.GetString(ret_byte);
                     int byeOffset = strOffset = ++strOffset;
                     while (responseData[strOffset] != 0x00 && strOffset <= responseData.Length)
