@@ -339,10 +339,10 @@ namespace Augusta_pin
 
             Array.Copy(signature, 0, cmd, cmdIndex, 256);
 
-            if (receivedResponse.Length < 2)
+            if (cmd.Length < 2)
                 return RETURN_CODE.UNKNOWN_ERROR;
 
-            RETURN_CODE retCode = currentComm.executeCommand(receivedResponse, ref cmd, false, 3000);
+            RETURN_CODE retCode = currentComm.executeCommand(cmd, ref receivedResponse, false, 3000);
 
             if (retCode == RETURN_CODE.SUCCESS)
             {
@@ -417,10 +417,10 @@ namespace Augusta_pin
 
             Array.Copy(signature, 0, cmd, cmdIndex, 256);
 
-            if (receivedResponse.Length < 2)
+            if (cmd.Length < 2)
                 return RETURN_CODE.UNKNOWN_ERROR;
 
-            RETURN_CODE retCode = currentComm.executeCommand(receivedResponse, ref cmd, false, 3000);
+            RETURN_CODE retCode = currentComm.executeCommand(cmd, ref receivedResponse, false, 3000);
 
             if (retCode == RETURN_CODE.SUCCESS)
             {
@@ -493,10 +493,10 @@ namespace Augusta_pin
 
             Array.Copy(signature, 0, cmd, cmdIndex, 256);
 
-            if (receivedResponse.Length < 2)
+            if (cmd.Length < 2)
                 return RETURN_CODE.UNKNOWN_ERROR;
 
-            RETURN_CODE retCode = currentComm.executeCommand(receivedResponse, ref cmd, false, 3000);
+            RETURN_CODE retCode = currentComm.executeCommand(cmd, ref receivedResponse, false, 3000);
 
             if (retCode == RETURN_CODE.SUCCESS)
             {
@@ -756,10 +756,10 @@ namespace Augusta_pin
                 cmdIndex += messageBytes.Length;
             }
 
-            if (receivedResponse.Length < 2)
+            if (cmd.Length < 2)
                 return RETURN_CODE.UNKNOWN_ERROR;
 
-            RETURN_CODE retCode = currentComm.executeCommand(receivedResponse, ref cmd, false, 3000);
+            RETURN_CODE retCode = currentComm.executeCommand(cmd, ref receivedResponse, false, 3000);
 
             if (retCode == RETURN_CODE.SUCCESS)
             {
@@ -813,7 +813,7 @@ namespace Augusta_pin
                     currentComm.startPINTimeout(timeout);
                 }
             }
-            return RETURN_CODE.SUCCESS;
+            return retCode;
         }
     }
 }
