@@ -87,6 +87,7 @@ namespace xCore
                     var img = solvodexCore.Base64ToImage(kvp.Value);
                     e.Graphics.DrawImage(img,new PointF(0, PrevY));
                     PrevY += img.Height;
+                    img.Dispose();
                 } else
                 {
                     e.Graphics.DrawString(kvp.Value, MyFont, Brushes.Black, new PointF(0, PrevY));
