@@ -95,6 +95,8 @@ namespace xCore
             catch(Exception e)
             {
                 Logger.LogException("Error reading content of HttpResponseMessage", e, "xWeb2.HandleResponse");
+                if (Response.IsSuccessStatusCode)
+                    throw;
             }
 
             if (!Response.IsSuccessStatusCode)
@@ -115,6 +117,8 @@ namespace xCore
             } catch (Exception e)
             {
                 Logger.LogException("Error reading content of HttpResponseMessage", e, "xWeb2.HandleResponseAsync");
+                if (Response.IsSuccessStatusCode)
+                    throw;
             }
 
             if (!Response.IsSuccessStatusCode)
