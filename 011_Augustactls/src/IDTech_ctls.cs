@@ -1657,6 +1657,7 @@ namespace Augusta_ctls
             RETURN_CODE ret = RETURN_CODE.SUCCESS;
             if (command.Length < 2)
             {
+                Profile.resumeListen(comm);
                 return RETURN_CODE.OS_ERROR;
             }
             ret = IDTechComm.sendCommand(command, ref response, expectResponse, 1000, "");
