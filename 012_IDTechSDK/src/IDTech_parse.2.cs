@@ -1974,7 +1974,12 @@ namespace IDTechSDK
                         #region Plaintext Error Handler
                         else
                         {
-                            offset = 8;
+                            if (!isInRange(resData, 14 + offset, 1))
+                            {
+                                IDT_Device.resetSDKStatus(ipaddress);
+                                if (resData != null && IDT_Device.clearArrays) { Array.Clear(resData, 0, resData.Length); }
+                                return;
+                            }
                             tmpCode = (RETURN_CODE)((resData[10] * 0x100) + resData[11 + offset]);
                             attributeByte = resData[14 + offset];
                         }
@@ -3025,7 +3030,7 @@ namespace IDTechSDK
                 if (tmpType == IDT_DEVICE_Types.IDT_DEVICE_KIOSK_IV || tmpType == IDT_DEVICE_Types.IDT_DEVICE_AUGUSTA_Augusta ||
                              tmpType == IDT_DEVICE_Types.IDT_DEVICE_SCAN_Shuttle || Profile.isNEO2(tmpType) || tmpType == IDT_DEVICE_Types.IDT_DEVICE_CUBE_INTELLIHEAD)
                 {
-                    if (resData.Length > 10 && resData[0] == 0x56 && resData[1] == 0x69 && resData[2] == 0x56 && resData[3] == 0x4f && resData[10] == 0x02)
+                    if (resData.Length > 11 && resData[0] == 0x56 && resData[1] == 0x69 && resData[2] == 0x56 && resData[3] == 0x4f && resData[10] == 0x02)
                     {
                         byte responseSuccess = resData[11];
                         if (responseSuccess == 0x08)
@@ -3078,6 +3083,9 @@ namespace IDTechSDK
                             {
                                 data.emv_resultCode = EMV_RESULT_CODE.EMV_DECLINED_UNABLE_TO_PROCESS;
                             }
+
+                            if (resData.Length >= 19)
+                            {
 
                             int tmpLen = (resData[12] * 0x100) + resData[13];
                             int tmpCount = 14;
@@ -3294,6 +3302,7 @@ namespace IDTechSDK
                                     }
                                     #endregion
                                 }
+                            }
                             }
                         } // resData.Length != 23
 
