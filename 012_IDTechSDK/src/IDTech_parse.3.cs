@@ -442,10 +442,16 @@ namespace IDTechSDK
                 }
 
                 cData.isCTLS = 2;
-                cData.iccPresent = 1;
+                if (cData.emv_resultCode != EMV_RESULT_CODE.CONTINUE_OFFLINE)
+                {
+                    cData.iccPresent = 1;
+                }
                 cData.captureEncryptType = CAPTURE_ENCRYPT_TYPE.TDATA;
                 cData.emv_encryptedTags = null;
-                Array.Clear(cData.emv_unencryptedTags, 0, cData.emv_unencryptedTags.Length);
+                if (cData.emv_unencryptedTags != null)
+                {
+                    Array.Clear(cData.emv_unencryptedTags, 0, cData.emv_unencryptedTags.Length);
+                }
                 cData.emv_unencryptedTags = Common.encodeTagsNoSort(returnDict);
                 returnDict.Clear();
                 unencryptedDict.Clear();
