@@ -262,7 +262,7 @@ namespace IDTechSDK {
         void parserUniPayPlaintextMSRFormat(IDTTransactionData cData, byte[] resData)
 	    {
 		    char[] tempMSR = new char[resData.Length - 1];
-            for (int i = 0; i < tempMSR.Length; tempMSR[i] = (char)resData[i + 1]) i++;
+            for (int i = 0; i < tempMSR.Length; i++) tempMSR[i] = (char)resData[i + 1];
 
             cData.captureEncryptType = ((resData[0] & 0x02) == 0x02) ? CAPTURE_ENCRYPT_TYPE.ENCRYPTED_DUKPT : CAPTURE_ENCRYPT_TYPE.ENCRYPTED;
 
@@ -372,7 +372,7 @@ namespace IDTechSDK {
             Dictionary<string, string> maskedTLVs = new Dictionary<string, string>();
             Dictionary<string, string> encryptedTLVs = new Dictionary<string, string>();
             Dictionary<string, string> allTLVs = new Dictionary<string, string>(); 
-            if (transData != null)
+            if (transData != null && cData != null)
             {
                 // first parse the base tags to make sure the format is proper
                 if (transData.emv_unencryptedTags != null && transData.emv_unencryptedTags.Length > 0)
