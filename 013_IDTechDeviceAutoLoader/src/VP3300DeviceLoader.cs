@@ -54,9 +54,15 @@ namespace IDTechDeviceAutoLoader
             return false;
         }
 
+        private DEVICE_INTERFACE_Types GetDeviceInterface()
+        {
+            if (MyConnectionType == ConnectionType.Bluetooth) return DEVICE_INTERFACE_Types.DEVICE_INTERFACE_BT;
+            return DEVICE_INTERFACE_Types.DEVICE_INTERFACE_AUDIO;
+        }
+
         protected override void ConnectToDevice()
         {
-            ConnectToDevice(MyIdTechDevice, DEVICE_INTERFACE_Types.DEVICE_INTERFACE_AUDIO);
+            ConnectToDevice(MyIdTechDevice, GetDeviceInterface());
         }
 
         protected override void DisconnectFromDevice()
@@ -65,7 +71,7 @@ namespace IDTechDeviceAutoLoader
             {
                 if (IsConnectedTo(IDT_DEVICE_Types.DEVICE_VP3300))
                 {
-                    Profile.closeDevice(MyIdTechDevice, DEVICE_INTERFACE_Types.DEVICE_INTERFACE_AUDIO, "");
+                    Profile.closeDevice(MyIdTechDevice, GetDeviceInterface(), "");
                 }
                 IDT_Device.stopUSBMonitoring();
             }

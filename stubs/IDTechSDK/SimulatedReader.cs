@@ -1,4 +1,4 @@
-// Stand-in for the card reader itself (an ID TECH Augusta or VP3300 on USB / audio jack), which the SDK stand-in talks to.
+// Stand-in for the card reader itself (an ID TECH Augusta or VP3300 on USB / audio jack / Bluetooth), which the SDK stand-in talks to.
 // Its state decides every answer. The state is read from, and every change written back to, the text file named by the
 // environment variable IDTECH_SIM_READER (lines "Key=Value"; a missing file or key takes the defaults below).
 using System;
@@ -12,7 +12,7 @@ namespace IDTechSDK
 {
     public class SimulatedReader
     {
-        public string Type = "Augusta";          // Augusta | VP3300 | VP3300 BT
+        public string Type = "Augusta";          // Augusta | VP3300 | VP3300 BT (answers on the audio jack and Bluetooth)
         public bool Attached = true;             // plugged in / paired
         public string Mode = "KB";               // Augusta USB interface mode: HID | KB
         public string Firmware = "v1.02.011";
@@ -90,7 +90,8 @@ namespace IDTechSDK
                 case IDT_DEVICE_Types.IDT_DEVICE_AUGUSTA_KB:
                     return IsAugusta && Mode == "KB" && connection == DEVICE_INTERFACE_Types.DEVICE_INTERFACE_USB_HID;
                 case IDT_DEVICE_Types.DEVICE_VP3300:
-                    return Type.StartsWith("VP3300", StringComparison.OrdinalIgnoreCase) && connection == DEVICE_INTERFACE_Types.DEVICE_INTERFACE_AUDIO;
+                    return Type.StartsWith("VP3300", StringComparison.OrdinalIgnoreCase) && (connection == DEVICE_INTERFACE_Types.DEVICE_INTERFACE_AUDIO
+                        || connection == DEVICE_INTERFACE_Types.DEVICE_INTERFACE_BT && Type.EndsWith(" BT", StringComparison.OrdinalIgnoreCase));
             }
             return false;
         }

@@ -13,7 +13,8 @@ namespace IDTechSDK
     public enum DEVICE_INTERFACE_Types
     {
         DEVICE_INTERFACE_USB_HID,
-        DEVICE_INTERFACE_AUDIO
+        DEVICE_INTERFACE_AUDIO,
+        DEVICE_INTERFACE_BT
     }
 
     public enum RETURN_CODE

@@ -237,12 +237,24 @@ namespace DeviceLoader.Tests
         [Fact]
         public void Error_FirmwareRefused_FailsRed()
         {
-            var reader = Reader("VP3300", firmware: "v1.1.100");
-            var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.Bluetooth), l => l.UpdateFirmware());
+            var reader = Reader("VP3300 BT", firmware: "v1.1.100");
+            var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.AudioJack), l => l.UpdateFirmware());
 
             Assert.False(o.Succeeded);
             Assert.Contains("Firmware update failed: Error loading firmware on device.", o.Text);
             Assert.Equal(Color.Red, o.Color);
+            Assert.Equal("v1.1.100", reader.Firmware);
+        }
+
+        // The Bluetooth loader talks over Bluetooth: a reader on the audio jack alone is not reached.
+        [Fact]
+        public void Error_BluetoothLoaderOnAudioJackReader_DoesNotConnect()
+        {
+            var reader = Reader("VP3300", firmware: "v1.1.100");
+            var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.Bluetooth), l => l.UpdateFirmware());
+
+            Assert.False(o.Succeeded);
+            Assert.Contains("Unable to connect to VP3300", o.Text);
             Assert.Equal("v1.1.100", reader.Firmware);
         }
     }
