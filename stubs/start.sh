@@ -45,7 +45,7 @@ cert-sync --quiet /etc/ssl/certs/ca-certificates.crt >/dev/null
 
 # 4. CDN content made at start: the BBPOS certificate with the password modUpdater.vb uses, and the stand-in program.
 if [ ! -s "$RUN/static/pe/bbpos/localemv.pfx" ]; then
-  PFX_PASS="$(sed -n 's/.*Const PFX As String = "\(.*\)".*/\1/p' "$S/../010_Updater/src/modUpdater.vb")"
+  PFX_PASS="$(sed -n 's/.*Const PFX As String = "\(.*\)".*/\1/p' "$S/../Updater/src/modUpdater.vb")"
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=localhost" -addext "subjectAltName=DNS:localhost,IP:127.0.0.1" \
     -keyout "$RUN/localemv.key" -out "$RUN/localemv.crt" 2>/dev/null
   openssl pkcs12 -export -inkey "$RUN/localemv.key" -in "$RUN/localemv.crt" -name localemv -passout "pass:$PFX_PASS" \

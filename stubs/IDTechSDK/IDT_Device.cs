@@ -1,5 +1,5 @@
 // Stand-in for the ID TECH Universal SDK (IDTechSDK.dll, namespace IDTechSDK): IDT_Device, IDT_Augusta, IDT_VP3300, Profile.
-// Only the members 013_IDTechDeviceAutoLoader calls. The SDK side keeps which device type/interface is selected and whether
+// Only the members IDTechDeviceAutoLoader calls. The SDK side keeps which device type/interface is selected and whether
 // USB monitoring runs; the device is "connected" while the simulated reader (SimulatedReader.Current) answers to that selection.
 using System;
 using System.Linq;

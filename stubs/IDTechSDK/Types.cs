@@ -1,5 +1,5 @@
 // Stand-in for the ID TECH Universal SDK (IDTechSDK.dll, namespace IDTechSDK), which is not here.
-// Only the types and members that 013_IDTechDeviceAutoLoader calls; every answer comes from SimulatedReader.
+// Only the types and members that IDTechDeviceAutoLoader calls; every answer comes from SimulatedReader.
 // Numeric values of RETURN_CODE are this stand-in's own.
 namespace IDTechSDK
 {

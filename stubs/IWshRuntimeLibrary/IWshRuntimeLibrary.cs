@@ -1,5 +1,5 @@
 // Stand-in for the Windows Script Host Object Model COM interop library (namespace IWshRuntimeLibrary, wshom.ocx):
-// only the members that 010_Updater/src/Utilities.vb (CreateShortcut) calls. IWshShortcut.Save writes the shortcut
+// only the members that Updater/src/Utilities.vb (CreateShortcut) calls. IWshShortcut.Save writes the shortcut
 // as a Shell Link (.lnk) file in the binary form Windows reads: the header (show command, hot key) and a LinkInfo
 // holding the target as a local base path.
 using System;

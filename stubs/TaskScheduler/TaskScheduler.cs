@@ -1,5 +1,5 @@
 // Stand-in for the Task Scheduler 2.0 COM interop library (namespace TaskScheduler, taskschd.dll): only the members
-// that 010_Updater/src/modUpdater.vb (CreateTaskSchedule) calls. Registering a task writes its definition as a
+// that Updater/src/modUpdater.vb (CreateTaskSchedule) calls. Registering a task writes its definition as a
 // Task Scheduler XML file, as Windows keeps it under System32\Tasks: <folder>/<task name>, where <folder> is
 // $TASKSCHEDULER_DIR or <CommonApplicationData>/TaskScheduler/Tasks.
 using System;

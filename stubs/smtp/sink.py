@@ -1,5 +1,5 @@
 #!/usr/bin/env python3
-"""Stand-in for the company's SMTP servers (the e-mail providers of 008_xCore xEmail / solvodexEmail).
+"""Stand-in for the company's SMTP servers (the e-mail providers of xCore xEmail / solvodexEmail).
 
 A mail sink on 127.0.0.1:2525 that takes every message and writes it, as received, to
 stubs/smtp/run/mail/<time>-<pid>-<n>.eml, preceded by three lines: X-Envelope-From, X-Envelope-To (comma list)

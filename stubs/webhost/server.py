@@ -1,11 +1,11 @@
 #!/usr/bin/env python3
 """Stand-in for the company's web hosts (and the Slack webhook host), for tests and local runs.
 
-One small HTTPS server on 127.0.0.1:443 (the other ports in 008_xCore/src/xGateway/modGateway.vb, e.g.
+One small HTTPS server on 127.0.0.1:443 (the other ports in xCore/src/xGateway/modGateway.vb, e.g.
 x1.belvilix.com:60443, are left closed: a host that refuses). stubs/start.sh points every name in hosts.txt
 at 127.0.0.1, makes the certificate (run/server.crt) and starts this. Routes are chosen by path, on every name:
 
-  GET  dl/updater.exe                          the built 010_Updater/src/bin/{Release,Debug}/net48/updater.exe
+  GET  dl/updater.exe                          the built Updater/src/bin/{Release,Debug}/net48/updater.exe
   GET  dl/{stable|beta}/{x64|x86}/{dotnet}/F   layout A (Updater Utilities.Download): F = an updater exe name
                                                -> the built updater; F = P.zip -> package P at its latest version
                                                in data/versions.txt for that os/dotnet/release
@@ -41,7 +41,7 @@ LOCK = threading.Lock()
 
 def updater_exe():
     for cfg in ('Release', 'Debug'):
-        p = os.path.join(ROOT, '010_Updater/src/bin', cfg, 'net48/updater.exe')
+        p = os.path.join(ROOT, 'Updater/src/bin', cfg, 'net48/updater.exe')
         if os.path.isfile(p):
             return p
 
