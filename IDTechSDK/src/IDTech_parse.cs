@@ -6,7 +6,7 @@ using System.Text;
 
 
 namespace IDTechSDK {
-    public class IDTech_parse {
+    public partial class IDTech_parse {
         private byte attributeByte;
 
         void parserPlaintextNGAMSRFormat( IDTTransactionData cData, byte[] resData )
