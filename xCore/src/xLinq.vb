@@ -281,15 +281,15 @@ Public Module xLinq
             If Right_DT.Columns.Contains(Right_Column) = False Then Throw New Exception("Missing Column: " & Right_Column)
 
             Dim Final_DT As DataTable = Left_DT.Clone()
-            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
-            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
 
-            Final_DT.Columns.AddRange((From dc As DataColumn In Left_DT_Columns Where Right_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
+            Final_DT.Columns.AddRange((From dc As DataColumn In Right_DT_Columns Where Left_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
             Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() _
                                                      Group Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of Integer)(Left_Column) Equals tempb.Field(Of Integer)(Right_Column) _
                                                      Into Group _
                                                      From temp_b In Group.DefaultIfEmpty() _
-                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
+                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Left_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)
@@ -319,15 +319,15 @@ Public Module xLinq
             If Right_DT.Columns.Contains(Right_Column) = False Then Throw New Exception("Missing Column: " & Right_Column)
 
             Dim Final_DT As DataTable = Left_DT.Clone()
-            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
-            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
 
-            Final_DT.Columns.AddRange((From dc As DataColumn In Left_DT_Columns Where Right_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
+            Final_DT.Columns.AddRange((From dc As DataColumn In Right_DT_Columns Where Left_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
             Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() _
                                                      Group Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) _
                                                      Into Group _
                                                      From temp_b In Group.DefaultIfEmpty() _
-                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
+                                                     Select a.ItemArray.Concat(If(temp_b Is Nothing, New Object() {}, temp_b.ItemArray.Where(Function(v, i) Left_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False).ToArray())).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)
@@ -361,12 +361,12 @@ Public Module xLinq
             If Right_DT.Columns.Contains(Right_Column) = False Then Throw New Exception("Missing Column: " & Right_Column)
 
             Dim Final_DT As DataTable = Left_DT.Clone()
-            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
-            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Right_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Right_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
+            Dim Left_DT_Columns As List(Of DataColumn) = (From dc As DataColumn In Left_DT.Columns.OfType(Of DataColumn)() Select New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList()
 
-            Final_DT.Columns.AddRange((From dc As DataColumn In Left_DT_Columns Where Right_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
+            Final_DT.Columns.AddRange((From dc As DataColumn In Right_DT_Columns Where Left_DT_Columns.Any(Function(x) x.ColumnName = dc.ColumnName) = False).ToArray())
 
-            Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) Select a.ItemArray.Concat(tempb.ItemArray.Where(Function(v, i) Right_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False)).ToArray()
+            Dim Results As IEnumerable(Of Object()) = From a As DataRow In Left_DT.AsEnumerable() Join tempb As DataRow In Right_DT.AsEnumerable() On a.Field(Of String)(Left_Column) Equals tempb.Field(Of String)(Right_Column) Select a.ItemArray.Concat(tempb.ItemArray.Where(Function(v, i) Left_DT_Columns.Any(Function(x) x.ColumnName = Right_DT.Columns(i).ColumnName) = False)).ToArray()
 
             For Each Row As Object() In Results
                 Final_DT.Rows.Add(Row)
