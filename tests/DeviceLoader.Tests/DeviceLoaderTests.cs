@@ -99,9 +99,9 @@ namespace DeviceLoader.Tests
         private static readonly xEMV.clsCAPK[] CAPKs = { Capk("A000000003", "92", "03"), Capk("A000000004", "FA", "010001") };
         private static readonly xEMV.clsAID[] AIDs = { new xEMV.clsAID { AID = "A0000000031010", AcquirerID = "123456" } };
 
-        // D1: Augusta load with Tab postamble and a Belvilix key: terminal data with the serial, CAPKs, AIDs, encryption, QuickChip, KB mode, MSR auto mode.
+        // Augusta load with Tab postamble and a Belvilix key: terminal data with the serial, CAPKs, AIDs, encryption, QuickChip, KB mode, MSR auto mode.
         [Fact]
-        public void D1_AugustaLoad_ConfiguresReader()
+        public void AugustaLoad_ConfiguresReader()
         {
             VisibleAugusta.AddBelvilixKey("BE11000001", "test key");
             var reader = Reader("Augusta", ksn: "BE110000010000E00001");
@@ -121,7 +121,7 @@ namespace DeviceLoader.Tests
         }
 
         [Fact]
-        public void D1_AugustaLoad_UnknownKey_LeavesEncryptionOff()
+        public void AugustaLoad_UnknownKey_LeavesEncryptionOff()
         {
             var reader = Reader("Augusta");
             var o = Run(() => new AugustaDeviceLoader(), l => l.Load(CAPKs, AIDs));
@@ -133,7 +133,7 @@ namespace DeviceLoader.Tests
         }
 
         [Fact]
-        public void D1_VP3300Load_LoadsAndDisconnects()
+        public void VP3300Load_LoadsAndDisconnects()
         {
             var reader = Reader("VP3300");
             var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.AudioJack), l => l.Load(CAPKs, AIDs));
@@ -144,9 +144,9 @@ namespace DeviceLoader.Tests
             Assert.Contains("9F1E08", reader.TerminalData);
         }
 
-        // D2: an older version has an update; the update downloads augusta_v1.02.020.fm and leaves the reader in KB mode.
+        // An older version has an update; the update downloads augusta_v1.02.020.fm and leaves the reader in KB mode.
         [Fact]
-        public void D2_AugustaFirmware_OlderVersionIsUpdated()
+        public void AugustaFirmware_OlderVersionIsUpdated()
         {
             var reader = Reader("Augusta", firmware: "v1.01.018");
             var available = false;
@@ -161,7 +161,7 @@ namespace DeviceLoader.Tests
 
         // The mended slip: at the latest version the window says "Firmware is up to date".
         [Fact]
-        public void D2_FirmwareUpdateAvailable_LatestVersion_SaysUpToDate()
+        public void FirmwareUpdateAvailable_LatestVersion_SaysUpToDate()
         {
             Reader("Augusta", firmware: "v1.02.020");
             var available = true;
@@ -180,9 +180,9 @@ namespace DeviceLoader.Tests
             Assert.Contains("Firmware is up to date", text);
         }
 
-        // D3: the licence command given by the caller reaches the reader.
+        // The licence command given by the caller reaches the reader.
         [Fact]
-        public void D3_AddLicense_SendsCallerCommand()
+        public void AddLicense_SendsCallerCommand()
         {
             var reader = Reader("VP3300");
             var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.AudioJack), l => l.AddLicense("7253012B0101"));
@@ -191,9 +191,9 @@ namespace DeviceLoader.Tests
             Assert.Equal("01", reader.Config["72.2B"]);
         }
 
-        // D4: status lines with times, the countdown overwriting its line, green text, Close enabled at the end.
+        // Status lines with times, the countdown overwriting its line, green text, Close enabled at the end.
         [Fact]
-        public void D4_StatusWindow_LinesCountdownColourClose()
+        public void StatusWindow_LinesCountdownColourClose()
         {
             var reader = Reader("VP3300", firmware: "v1.1.100");
             var o = Run(() => new VP3300DeviceLoader(VP3300DeviceLoader.ConnectionType.AudioJack), l => l.UpdateFirmware());

@@ -3,7 +3,7 @@ Imports Ionic.Zip
 Imports Microsoft.Win32
 Imports Xunit
 
-''' <summary>One test per job of the Updater (shared/JOBS.md U1-U9), each run as its users run it, stand-ins up.</summary>
+''' <summary>One test per job of the Updater, each run as its users run it, stand-ins up.</summary>
 <Collection("updater")>
 Public Class JobTests
     Implements IDisposable
@@ -13,7 +13,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U1_InteractiveInstallDownloadsTheUpdaterIntoTheProgramFolder()
+    Public Sub InteractiveInstallDownloadsTheUpdaterIntoTheProgramFolder()
         Dim Root = NewRoot(), Run = Path.Combine(Root, "run")
         Directory.CreateDirectory(Run)
         File.Copy(Path.Combine(Bin, "updater.exe"), Path.Combine(Run, "updater.exe"))
@@ -35,7 +35,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U1_InvalidSoftwareNameIsAskedAgain()
+    Public Sub InvalidSoftwareNameIsAskedAgain()
         Dim Root = NewRoot(), Run = Path.Combine(Root, "run")
         Directory.CreateDirectory(Run)
         File.Copy(Path.Combine(Bin, "updater.exe"), Path.Combine(Run, "updater.exe"))
@@ -55,7 +55,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U2_RelaunchesFromTheTempFolder()
+    Public Sub RelaunchesFromTheTempFolder()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "Payment Form"), Exe = Path.Combine(Install, "Updater"), Temp = Path.Combine(Root, "tmp")
         Directory.CreateDirectory(Exe)
         Directory.CreateDirectory(Temp)
@@ -72,7 +72,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U3_WizardUpdatesPaymentFormAndBacksUpTheLastDownload()
+    Public Sub WizardUpdatesPaymentFormAndBacksUpTheLastDownload()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentForm"), Exe = Path.Combine(Install, "Updater")
         Directory.CreateDirectory(Install)
         File.WriteAllText(Path.Combine(Install, "paymentform.exe"), "old")
@@ -92,7 +92,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U3_U6_WizardSetsUpDalsafenRMSAndUpdatesThePOS()
+    Public Sub WizardSetsUpDalsafenRMSAndUpdatesThePOS()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "FPS_RMS_Plugin"), Exe = Path.Combine(Install, "Updater")
         Dim Rms = "C:\Program Files" & If(Environment.Is64BitOperatingSystem, " (x86)", "") & "\Microsoft Retail Management System\Store Operations\"
         Directory.CreateDirectory(Path.Combine(Root, Rms & "Reports"))
@@ -121,7 +121,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U4_SilentUpdateBacksUpDownloadsAndRefreshesTheUpdater()
+    Public Sub SilentUpdateBacksUpDownloadsAndRefreshesTheUpdater()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentForm")
         Directory.CreateDirectory(Install)
         File.WriteAllText(Path.Combine(Install, "settings.csv"), "kept")
@@ -137,14 +137,14 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U5_UnregisterStopsAtRegAsmWhichIsWindowsOnly()
+    Public Sub UnregisterStopsAtRegAsmWhichIsWindowsOnly()
         Dim Root = NewRoot()
         Dim Seen = Run(Root, Path.Combine(Root, "tmp"), {"unregister", "dalsafenrms", Root}, "msg:OK")
         Assert.Contains("RegAsm", Seen.Single)
     End Sub
 
     <Fact>
-    Public Sub U5_UnregisterRemovesTheTypeLibAndClassKeys()
+    Public Sub UnregisterRemovesTheTypeLibAndClassKeys()
         Dim TypeLib = "{1CCFE037-6C0E-4E33-92DA-4BC3BE772957}", Clsid = "{AF7BE22D-7B60-4FFD-8A38-254B90469153}"
         Registry.ClassesRoot.CreateSubKey($"TypeLib\{TypeLib}\1.0").SetValue("", "PaymentAppCOM")
         Registry.LocalMachine.CreateSubKey($"SOFTWARE\Classes\TypeLib\{TypeLib}\1.0").SetValue("", "PaymentAppCOM")
@@ -157,7 +157,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U7_BBPOSAddsTheCertificateThenStopsAtNetsh()
+    Public Sub BBPOSAddsTheCertificateThenStopsAtNetsh()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineExt")
         Dim Password = CStr(GetType(modUpdater).GetField("PFX", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetRawConstantValue)
         Dim Cert As New Security.Cryptography.X509Certificates.X509Certificate2(New Net.WebClient().DownloadData("https://cdn.belvilix.com/pe/bbpos/localemv.pfx"), Password)
@@ -172,7 +172,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U7_BBPOSFinishActionsWriteTheShortcutAndTheScheduledTask()
+    Public Sub BBPOSFinishActionsWriteTheShortcutAndTheScheduledTask()
         Dim Root = NewRoot(), Target = Path.Combine(Root, "PaymentEngineExt.exe")
         Environment.SetEnvironmentVariable("TASKSCHEDULER_DIR", Path.Combine(Root, "Tasks"))
         Utilities.CreateShortcut(Target, Root, "Belvilix", "")
@@ -189,7 +189,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_DalsafenPOSStopsThePOSAndStartsFQBAndPaymentFormAfterwards()
+    Public Sub DalsafenPOSStopsThePOSAndStartsFQBAndPaymentFormAfterwards()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "DalsafenPOS")
         File.Copy("/bin/sleep", Path.Combine(Root, "dalsafenpos"))
         Using POS = Process.Start(New ProcessStartInfo("/bin/chmod", $"+x ""{Path.Combine(Root, "dalsafenpos")}"""))
@@ -211,7 +211,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_EmvZeroPutsThePaymentEngineShortcutOnTheDesktopAndStartsIt()
+    Public Sub EmvZeroPutsThePaymentEngineShortcutOnTheDesktopAndStartsIt()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineEmvZero")
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Root)
         Dim Seen = Run(Root, Path.Combine(Install, "Updater"), {"emvzero"},
@@ -227,7 +227,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_PaymentEngineExtInstallsTheChosenBetaAndStartsIt()
+    Public Sub PaymentEngineExtInstallsTheChosenBetaAndStartsIt()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineExt")
         Dim Seen = Run(Root, Path.Combine(Install, "Updater"), {"paymentengineext"},
                        "WelcomePanel.NextBtn", "DownloadSelectionPanel.ReleaseCmb=Beta", "DownloadSelectionPanel.NextBtn",
@@ -240,7 +240,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_PaymentEngineRMHRunsItsPowerShellScriptWhichIsWindowsOnly()
+    Public Sub PaymentEngineRMHRunsItsPowerShellScriptWhichIsWindowsOnly()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineRMH")
         Dim Seen = Run(Root, Path.Combine(Install, "Updater"), {"paymentenginermh"},
                        "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "DownloadingPanel.NextBtn",
@@ -250,7 +250,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U8_PaymentEngineCOMRegistrationFailsWithoutRegAsm()
+    Public Sub PaymentEngineCOMRegistrationFailsWithoutRegAsm()
         Dim Root = NewRoot()
         Dim Seen = Run(Root, Path.Combine(Root, "PaymentEngine", "Updater"), {"paymentengine"},
                        "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn",
@@ -263,7 +263,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub U9_ClosingTheRMHWizardZipsItsBackupFolders()
+    Public Sub ClosingTheRMHWizardZipsItsBackupFolders()
         Dim Root = NewRoot(), Install = Path.Combine(Root, "PaymentEngineRMH"), Old = Path.Combine(Install, "backups", "2021_06_01_10_00_00")
         Directory.CreateDirectory(Old)
         File.WriteAllText(Path.Combine(Old, "PaymentEngineRMH.dll"), "old")

@@ -2,7 +2,7 @@ Imports Xunit
 Imports xCore.solvodexParse
 Imports V = xCore.solvodexValidate
 
-' X7 card and check validation (solvodexValidate) and parsing: EMV TLV, EBT bins, contactless support by cryptogram.
+' Card and check validation (solvodexValidate) and parsing: EMV TLV, EBT bins, contactless support by cryptogram.
 Public Class CoreCardTests
 
     <Theory>

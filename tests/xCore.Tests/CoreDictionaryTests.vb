@@ -2,7 +2,7 @@ Imports System.Collections.Specialized
 Imports System.Xml.Linq
 Imports Xunit
 
-' X3 dictionaries: solvodexDictionary (query string, NameValueCollection, DataRow/DataView, reflection, ToXML, ToDataTable, ToClass); solvodexDictionaryLines.
+' Dictionaries: solvodexDictionary (query string, NameValueCollection, DataRow/DataView, reflection, ToXML, ToDataTable, ToClass); solvodexDictionaryLines.
 Public Class CoreDictionaryTests
 
     Public Enum Kinds

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports Xunit
 
-' X4 extensions: hex/Base64/gzip/bits, strings, JSON/XML, DataTable CSV/text, enum parsing, SecureString, ExecuteWithRetry
+' Extensions: hex/Base64/gzip/bits, strings, JSON/XML, DataTable CSV/text, enum parsing, SecureString, ExecuteWithRetry
 ' (ExecuteWithRetryAndBackup's e-mail is in EmailTests).
 Public Class CoreExtensionTests
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports Xunit
 
-' X2 core helpers (solvodexCore): Nz*, F, dates, random, hashes, STX/ETX/LRC framing, MaskSensitiveData, InvokeTimeout, Base64ToFile, XMLToReadableString.
+' Core helpers (solvodexCore): Nz*, F, dates, random, hashes, STX/ETX/LRC framing, MaskSensitiveData, InvokeTimeout, Base64ToFile, XMLToReadableString.
 Public Class CoreHelperTests
 
     <Fact>

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 Imports Xunit
 
-' X11 xIO: Process_Start, files, PortOpen, MonitorPort and a TLS request on 127.0.0.1, FTP against vsftpd (Debian package),
+' xIO: Process_Start, files, PortOpen, MonitorPort and a TLS request on 127.0.0.1, FTP against vsftpd (Debian package),
 ' GetSubnetIPs inside a network namespace the test makes itself.
 Public Class CoreIOTests
 

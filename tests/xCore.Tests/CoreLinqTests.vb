@@ -1,6 +1,6 @@
 Imports Xunit
 
-' X5 xLinq: DataTable group-by sums and joins.
+' xLinq: DataTable group-by sums and joins.
 Public Class CoreLinqTests
 
     Private Shared Function Sales() As DataTable

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Threading
 Imports Xunit
 
-' X1 logging: solvodexLogger + modLogger write a file through NLog from the queued writer thread; exceptions, TryCatch, BackgroundThread.
+' Logging: solvodexLogger + modLogger write a file through NLog from the queued writer thread; exceptions, TryCatch, BackgroundThread.
 Public Class CoreLoggingTests
     Implements IDisposable
 

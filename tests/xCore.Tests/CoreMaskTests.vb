@@ -1,7 +1,7 @@
 Imports System.Xml.Linq
 Imports Xunit
 
-' X6 masking (xMask): card numbers, tracks, DUKPT, TLV, request dictionaries and XML.
+' Masking (xMask): card numbers, tracks, DUKPT, TLV, request dictionaries and XML.
 Public Class CoreMaskTests
 
     Private Const Track2 As String = ";4111111111111111=25121011234567890?"

@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports Xunit
 
-' X8 VeriFone three-byte-ASCII signature to image; X14 printing a dictionary to a CUPS printer that cups-pdf provides.
+' VeriFone three-byte-ASCII signature to image; printing a dictionary to a CUPS printer that cups-pdf provides.
 Public Class CoreSignaturePrintTests
 
     ' A stroke: absolute (10,20), relative (+5,-3); pen up; a stroke: absolute (50,60), relative (+5,-3).

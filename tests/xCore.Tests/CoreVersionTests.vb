@@ -1,6 +1,6 @@
 Imports Xunit
 
-' X15 version comparison; X16 reflection helpers, xNow, version and machine info.
+' Version comparison; reflection helpers, xNow, version and machine info.
 Public Class CoreVersionTests
 
     Public Class Target

@@ -5,7 +5,7 @@ Imports System.Threading
 Imports xCore.Web
 Imports Xunit
 
-' X10 xWeb (download/upload/post, alternate IP) and xWeb2 + TimeoutHandler, against an HttpListener on 127.0.0.1.
+' xWeb (download/upload/post, alternate IP) and xWeb2 + TimeoutHandler, against an HttpListener on 127.0.0.1.
 Public Class CoreWebTests
     Implements IDisposable
 

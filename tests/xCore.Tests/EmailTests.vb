@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net.Mail
 Imports Xunit
 
-' X13 xEmail.SendEmail and X4 ExecuteWithRetryAndBackup's e-mail, against stubs/smtp (sink on 127.0.0.1:2525, nothing on 2526).
+' xEmail.SendEmail and ExecuteWithRetryAndBackup's e-mail, against stubs/smtp (sink on 127.0.0.1:2525, nothing on 2526).
 Public Class EmailTests
 
     Private Shared Sub Settings(ByVal PrimaryPort As String, ByVal Failover As solvodexEmail.Email_Provider)

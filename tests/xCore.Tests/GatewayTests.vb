@@ -1,7 +1,7 @@
 Imports Xunit
 Imports xCore.xGateway
 
-' X9 gateway helpers and X2 GenerateShortUrl; the web calls go to stubs/webhost (bash stubs/start.sh).
+' Gateway helpers and GenerateShortUrl; the web calls go to stubs/webhost (bash stubs/start.sh).
 Public Class GatewayTests
 
     ' Rows of stubs/webhost/data/transactions.csv

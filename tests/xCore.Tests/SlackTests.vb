@@ -3,7 +3,7 @@ Imports System.IO
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
-' X12 Slack message and attachment; stubs/webhost records each webhook post in run/slack.jsonl.
+' Slack message and attachment; stubs/webhost records each webhook post in run/slack.jsonl.
 Public Class SlackTests
 
     Private ReadOnly Hook As New xSlack.SlackHook("https://hooks.slack.com/services/T0TEST/B0TEST/xcoretests")

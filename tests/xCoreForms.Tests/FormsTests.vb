@@ -1,10 +1,10 @@
 Imports Xunit
 
-' F1 wait form, F4 prompts (drop-down box, input boxes); shown under Xvfb and answered by FormDriver.
+' Wait form, prompts (drop-down box, input boxes); shown under Xvfb and answered by FormDriver.
 Public Class FormsTests
 
     <Fact>
-    Public Sub F1_WaitForm_ShownAndClosesItself()
+    Public Sub WaitForm_ShownAndClosesItself()
         Dim Shown As Boolean = False
         Using W As New frmWait("Closing", "Closing..." & Environment.NewLine & "Please Wait.", True, 300)
             AddHandler W.Shown, Sub() Shown = True
@@ -17,13 +17,13 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F1_WaitForm_MoreThanTwoLines_Refused()
+    Public Sub WaitForm_MoreThanTwoLines_Refused()
         Dim Ex = Assert.Throws(Of Exception)(Function() New frmWait("T", "a" & vbCrLf & "b" & vbCrLf & "c"))
         Assert.Equal("Invalid: Message cannot contain more than 2 lines", Ex.Message)
     End Sub
 
     <Fact>
-    Public Sub F4_DropDownBox_DefaultShownAndChosenValueReturned()
+    Public Sub DropDownBox_DefaultShownAndChosenValueReturned()
         Dim Before As String = ""
         Using FormDriver.Answer(Sub(F)
                                     Dim Combo = FormDriver.Find(Of ComboBox)(F)
@@ -37,7 +37,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F4_DropDownBox_KeyValuePairs_CancelGivesEmpty()
+    Public Sub DropDownBox_KeyValuePairs_CancelGivesEmpty()
         Using FormDriver.Answer(Sub(F)
                                     FormDriver.Find(Of ComboBox)(F).SelectedItem = "Back"
                                     FormDriver.Find(Of Button)(F, "Select").PerformClick()
@@ -49,14 +49,14 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F4_DropDownBox_OneValueOrNone_NoPrompt()
+    Public Sub DropDownBox_OneValueOrNone_NoPrompt()
         Assert.Equal("COM3", solvodexDropDownBoxEx_DefaultValue("Device:", "COM3", False))
         Dim Ex = Assert.Throws(Of Exception)(Function() solvodexDropDownBoxEx_DefaultValue("Device:", "", False))
         Assert.Equal("Missing Data: Device", Ex.Message)
     End Sub
 
     <Fact>
-    Public Sub F4_Prompts_RefusedOnWebsite()
+    Public Sub Prompts_RefusedOnWebsite()
         IsWebsite = True
         Try
             Assert.Equal("Drop Down Box Prompt: Device:", Assert.Throws(Of Exception)(Function() solvodexDropDownBoxEx("Device:", {"A"}, False)).Message)
@@ -67,7 +67,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F4_InputBox_TextAndRequired()
+    Public Sub InputBox_TextAndRequired()
         Using FormDriver.Answer(FormDriver.Typing("Front Desk"), FormDriver.Typing("ignored", "Cancel"))
             Assert.Equal("Front Desk", solvodexInputBox("Station:", "Setup"))
             Assert.IsType(Of Exception_Info)(Record.Exception(Function() solvodexInputBox("Station:", "Setup", "", True)))
@@ -75,7 +75,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F4_InputBoxNumeric_ValidAndInvalid()
+    Public Sub InputBoxNumeric_ValidAndInvalid()
         Using FormDriver.Answer(FormDriver.Typing("42"), FormDriver.Typing("4x2"))
             Assert.Equal(42, solvodexInputBoxNumeric("Lane:"))
             Assert.Equal(0, solvodexInputBoxNumeric("Lane:"))
@@ -83,7 +83,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub F4_InputBoxDecimal_AsksAgainUntilInRange()
+    Public Sub InputBoxDecimal_AsksAgainUntilInRange()
         Dim Prompts As New List(Of String)
         Using FormDriver.Answer(FormDriver.Typing("abc", Seen:=Prompts), FormDriver.Typing("5", Seen:=Prompts), FormDriver.Typing("12.50", Seen:=Prompts))
             Assert.Equal(12.5D, solvodexInputBoxDecimal("Amount:", "Tip", "", 10D, 100D))

@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Web
 Imports Xunit
 
-' F5 GenericHttpRequest, F6 unique IDs (service: stubs/webhost POST uniqueid), F7 local credential,
-' F8 data/image/HTML helpers, F9 SaveSignature.
+' GenericHttpRequest, unique IDs (service: stubs/webhost POST uniqueid), local credential,
+' Data/image/HTML helpers, SaveSignature.
 Public Class HelperTests
 
     Private Const UniqueIdUrl As String = "https://api.belvilix.com/uniqueid"
@@ -15,7 +15,7 @@ Public Class HelperTests
     End Function
 
     <Fact>
-    Public Sub F5_GenericHttpRequest_FromUrlAndFromHttpRequest()
+    Public Sub GenericHttpRequest_FromUrlAndFromHttpRequest()
         Dim G As New GenericHttpRequest("https://x1.belvilix.com:8443/gate/sale?xAmount=1.00", "xAmount=1.00")
         Assert.Equal({"/gate/sale", "GET", "GET", "xAmount=1.00"}, {G.Path, G.HttpMethod, G.RequestType, G.QueryString})
         Assert.Equal(8443, G.UrlPort_Forwarded)
@@ -28,7 +28,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F6_DailyUniqueID_Local()
+    Public Sub DailyUniqueID_Local()
         Dim Tenths = CInt(Date.Now.TimeOfDay.TotalSeconds * 10)
         Dim ID = GetDailyUniqueID()
         Assert.Equal(7, ID.Length)
@@ -37,7 +37,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F6_UniqueID_FromService()
+    Public Sub UniqueID_FromService()
         Dim Service = "xcf" & Guid.NewGuid.ToString("N").Substring(0, 8)
         Assert.Equal("00000001", GetDailyUniqueID(Service, 8, UniqueIdUrl))
         Assert.Equal("00000002", GetDailyUniqueID(Service, 8, UniqueIdUrl))
@@ -46,14 +46,14 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F6_UniqueID_NotANumber()
+    Public Sub UniqueID_NotANumber()
         ' The versions API answers a comma list, not a number.
         Dim Ex = Assert.Throws(Of Exception)(Function() GetServiceUniqueID("svc", 6, xGateway.Url(xGateway.eHost.API, "versions/paymentform")))
         Assert.Equal("Unable to obtain ID (1)", Ex.Message)
     End Sub
 
     <Fact>
-    Public Sub F7_LocalCredential_StoredEncryptedAndReadBack()
+    Public Sub LocalCredential_StoredEncryptedAndReadBack()
         Dim Root = TempFolder()
         Dim Handoff = Path.Combine(Path.GetTempPath, "temp.log")
         File.WriteAllText(Handoff, "s3cret-pass")
@@ -69,7 +69,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F7_LocalCredential_NothingToStore()
+    Public Sub LocalCredential_NothingToStore()
         Dim Root = TempFolder()
         File.Delete(Path.Combine(Path.GetTempPath, "temp.log"))
         Assert.Equal("Local Credential Required", Assert.Throws(Of Exception)(Function() GetLocalCredential("Password:", Root, "cred.dat", "salt.dat", "pw")).Message)
@@ -77,7 +77,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F8_CSVToDataTable()
+    Public Sub CSVToDataTable_QuotedFieldsAndExtraFields()
         Dim FilePath = Path.Combine(TempFolder(), "data.csv")
         File.WriteAllText(FilePath, "Report 1" & vbCrLf & "Name,Note" & vbCrLf & "O'Neil,""a, b""" & vbCrLf & "Smith,one,two" & vbCrLf)
         Dim DT = CSVToDataTable(FilePath, True, True)
@@ -89,7 +89,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F8_ImageBase64AndSignaturePoints()
+    Public Sub ImageBase64AndSignaturePoints()
         Dim Bm = PointsToBitmap("10,10^60,10^~^30,120^30,130^0,65535^5,5")
         Assert.Equal(New Size(101, 131), Bm.Size) ' at least 100 x 100
         Assert.Equal(Color.Black.ToArgb, Bm.GetPixel(35, 10).ToArgb)
@@ -102,7 +102,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F8_TablesToHtml()
+    Public Sub TablesToHtml()
         Dim DT As New DataTable
         DT.Columns.Add("Card") : DT.Columns.Add("Amount") : DT.Columns.Add("Secret")
         DT.Rows.Add("Visa", "12.5", "x")
@@ -115,7 +115,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub F9_SaveSignature()
+    Public Sub SaveSignature_WritesTheJpgOnlyWhenSigned()
         Dim Folder = Path.Combine(TempFolder(), "sig")
         Dim Png = ImageToBase64(PointsToBitmap("1,1^50,50"), Imaging.ImageFormat.Png)
         SaveSignature(New xGateway.Transaction.Response(New solvodexDictionary) With {.xRefNum = "3100000103", .xSignature = Png}, Folder)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' F3 SettingsBase on a "Key,Value" CSV file.
+' SettingsBase on a "Key,Value" CSV file.
 Public Class SettingsTests
     Implements IDisposable
 
@@ -19,7 +19,7 @@ Public Class SettingsTests
     End Function
 
     <Fact>
-    Public Sub F3_LoadSaveReload()
+    Public Sub LoadSaveReload()
         Dim S = Loaded("xKey,key123", "RequireSignature,True", "FormWidth,400", "EnableDeviceSignature_MinAmount,12.50", "Station,Front, left")
         Assert.Equal("key123", S.xKey)
         Assert.True(S.RequireSignature)
@@ -36,7 +36,7 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub F3_Load_AliasRules()
+    Public Sub Load_AliasRules()
         Dim S = Loaded("SourceKey,src9", "CorpName,Corp Inc", "CorpNumber,555-0100", "ShowGiftMenu,True")
         Assert.Equal("src9", S.xKey)
         Assert.Equal("Corp Inc", S.Merchant_DBA)
@@ -45,13 +45,13 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub F3_Load_NoRows_Refused()
+    Public Sub Load_NoRows_Refused()
         Dim Ex = Assert.Throws(Of Exception)(Sub() Loaded())
         Assert.Equal("Settings: No data found", Ex.Message)
     End Sub
 
     <Fact>
-    Public Sub F3_Update_KeepsListedDefaults()
+    Public Sub Update_KeepsListedDefaults()
         ' ShowMenu is listed in the file with its default value: Save drops it, Update keeps it.
         Dim S = Loaded("ShowMenu,True", "DeviceName,Lane 1")
         S.Update(FilePath)
@@ -60,7 +60,7 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub F3_ToListAndFilterDefaultValues()
+    Public Sub ToListAndFilterDefaultValues()
         Dim S As New solvodexCoreF.SettingsBase With {.DeviceIP = "127.0.0.1", .ShowMenuSearch = False}
         Assert.Equal(2, S.FilterDefaultValues.Count)
         Assert.Equal("False", S.FilterDefaultValues("ShowMenuSearch"))
@@ -71,7 +71,7 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub F3_ToClass_CopiesEveryField()
+    Public Sub ToClass_CopiesEveryField()
         Dim S = Loaded("DeviceName,Lane 2", "Theme,dark")
         Dim Target As New solvodexCoreF.SettingsBase With {.PrinterName = "Receipts"}
         S.ToClass(Target)

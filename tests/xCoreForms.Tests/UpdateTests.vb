@@ -4,7 +4,7 @@ Imports System.Reflection.Emit
 Imports Microsoft.Win32
 Imports Xunit
 
-' F2 program self-update against the versions API and CDN of stubs/webhost (data/versions.txt, dl/updater.exe).
+' Program self-update against the versions API and CDN of stubs/webhost (data/versions.txt, dl/updater.exe).
 ' The machine is a .NET 4.8 one: Mono's registry gets the NDP\v4\Full Release value that Windows would hold.
 Public Class UpdateTests
 
@@ -15,7 +15,7 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub F2_LatestStableVersionAndUpdateAvailable()
+    Public Sub LatestStableVersionAndUpdateAvailable()
         ' paymentform: newest x86 net48 without a release word (the beta 2.26.2108.0301 and the x64 build do not count).
         Assert.Equal("2.26.2107.0101", GetApplicationLatestStableVersion("PaymentForm"))
         ' The running program (the test runner, 2.9.x) is older.
@@ -23,13 +23,13 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub F2_UnknownProgram_NoVersionNoUpdate()
+    Public Sub UnknownProgram_NoVersionNoUpdate()
         Assert.Equal("", GetApplicationLatestStableVersion("noprogram"))
         Assert.False(UpdateAvailable("noprogram"))
     End Sub
 
     <Fact>
-    Public Sub F2_LatestDotNetVersion_ByRelease()
+    Public Sub LatestDotNetVersion_ByRelease()
         Try
             Registry.LocalMachine.CreateSubKey(NDP).SetValue("Release", 461808)
             Assert.Equal("net45", xIO_F.GetLatestDotNetVersion())
@@ -42,7 +42,7 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub F2_ProgramUpdate_DownloadsAndStartsUpdater()
+    Public Sub ProgramUpdate_DownloadsAndStartsUpdater()
         ' ProgramUpdate ends the process, so a small program named "Payment Form" calls it in a process of its own
         ' (exit code 3 = ProgramUpdate came back instead of ending the program).
         Dim Dir = Path.Combine(Path.GetTempPath, "xcf_update_" & Guid.NewGuid.ToString("N"))
