@@ -255,10 +255,10 @@ namespace IDTechDeviceAutoLoader
                 throw new Exception("Unable to select device type " + DeviceType);
             }
 
-            var Timeout = DateTime.Now.AddSeconds(CONNECT_TIMEOUT_SECONDS);
+            var Deadline = DateTime.Now.AddSeconds(CONNECT_TIMEOUT_SECONDS);
             while (!IsConnectedTo(DeviceType))
             {
-                if (DateTime.Now > Timeout)
+                if (DateTime.Now > Deadline)
                 {
                     throw new Exception("Unable to connect to " + MyDeviceName + " (" + DeviceType + ")");
                 }

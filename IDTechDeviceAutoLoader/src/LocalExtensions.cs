@@ -11,8 +11,8 @@ namespace IDTechDeviceAutoLoader
         {
             string ModulusLength = String.Format("0000{0:X}", CAPK.Modulus.Length / 2).xRight(4);
             ModulusLength = ModulusLength.xRight(2) + ModulusLength.xLeft(2);
-            string ExponentLength = String.Format("00000000{0}", CAPK.Exponent).xRight(8);
-            return CAPK.RID + CAPK.PKIndex + "0101" + CAPK.Checksum + ExponentLength + ModulusLength + CAPK.Modulus;
+            string PaddedExponent = String.Format("00000000{0}", CAPK.Exponent).xRight(8);
+            return CAPK.RID + CAPK.PKIndex + "0101" + CAPK.Checksum + PaddedExponent + ModulusLength + CAPK.Modulus;
         }
 
         public static string InIDTechFormat(this xEMV.clsAID AID)

@@ -146,7 +146,7 @@ Module Utilities
             ' Create the backup directory if it doesn't exist.
             IO.Directory.CreateDirectory(IO.Path.Combine(ParentDir, "backups"))
 
-            Dim ParentDirWithSlash As String = modUpdater.Program.InstallDirectory.Replace("\", "/") & "/"
+            Dim InstallDirWithSlash As String = modUpdater.Program.InstallDirectory.Replace("\", "/") & "/"
             Dim ZipStream As New MemoryStream()
 
             ' Create the zip file for our backups.
@@ -155,8 +155,8 @@ Module Utilities
                 ' Add the files to our backup.
                 For Each File As String In Directory.GetFiles(ParentDir, "*.*", System.IO.SearchOption.AllDirectories)
                     File = File.Replace("\", "/")
-                    If ShouldBackupFile(File.Replace(ParentDirWithSlash, ""), FilesToBackup) Then
-                        Dim DirectoryName = IO.Path.GetDirectoryName(File.Replace(ParentDirWithSlash, ""))
+                    If ShouldBackupFile(File.Replace(InstallDirWithSlash, ""), FilesToBackup) Then
+                        Dim DirectoryName = IO.Path.GetDirectoryName(File.Replace(InstallDirWithSlash, ""))
                         z.AddFile(File, DirectoryName)
                     End If
                 Next
@@ -414,27 +414,27 @@ Module Utilities
                 End If
 
                 Dim view As Microsoft.Win32.RegistryView = Microsoft.Win32.RegistryView.Registry64
-                Dim keyLocalMachine32bit As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey( _
+                Dim keyLocalMachine64bit As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey( _
                    Microsoft.Win32.RegistryHive.LocalMachine, view)
 
-                RK_CLSID = keyLocalMachine32bit.OpenSubKey( _
+                RK_CLSID = keyLocalMachine64bit.OpenSubKey( _
                     F("SOFTWARE\Classes\CLSID\{0}", Guid), True)
                 If RK_CLSID IsNot Nothing Then
                     RK_CLSID.Close()
-                    Dim RK_CLSID_Base = keyLocalMachine32bit.OpenSubKey("SOFTWARE\Classes\CLSID", True)
+                    Dim RK_CLSID_Base = keyLocalMachine64bit.OpenSubKey("SOFTWARE\Classes\CLSID", True)
 
                     RK_CLSID_Base.DeleteSubKeyTree(Guid)
                     RK_CLSID_Base.Close()
                 End If
 
-                Dim keyClassesRoot32bit As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey( _
+                Dim keyClassesRoot64bit As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey( _
                     Microsoft.Win32.RegistryHive.ClassesRoot, view)
 
-                RK_CLSID = keyClassesRoot32bit.OpenSubKey( _
+                RK_CLSID = keyClassesRoot64bit.OpenSubKey( _
                     F("Wow6432Node\CLSID\{0}", Guid), True)
                 If RK_CLSID IsNot Nothing Then
                     RK_CLSID.Close()
-                    Dim RK_CLSID_Base = keyClassesRoot32bit.OpenSubKey("Wow6432Node\CLSID", True)
+                    Dim RK_CLSID_Base = keyClassesRoot64bit.OpenSubKey("Wow6432Node\CLSID", True)
 
                     RK_CLSID_Base.DeleteSubKeyTree(Guid)
                     RK_CLSID_Base.Close()

@@ -66,13 +66,13 @@ Module modUpdater
                         Exit Sub
                     End If
                 Next
-                Dim releaseType As Boolean = IsStableRelease(e.CommandLine(1))
-                UpdateSilent(filesToDownload, releaseType, e.CommandLine(2))
+                Dim stableRelease As Boolean = IsStableRelease(e.CommandLine(1))
+                UpdateSilent(filesToDownload, stableRelease, e.CommandLine(2))
                 Dim updateDir As String = Path.Combine(e.CommandLine(2), "Updater")
                 If Not Directory.Exists(updateDir) Then
                     Directory.CreateDirectory(updateDir)
                 End If
-                Utilities.Download(BaseUrl, "updater.exe", Path.Combine(updateDir, "updater.exe"), releaseType)
+                Utilities.Download(BaseUrl, "updater.exe", Path.Combine(updateDir, "updater.exe"), stableRelease)
                 Exit Sub
             End If
             Dim software As String = ""
@@ -119,8 +119,7 @@ Module modUpdater
                 If Not Directory.Exists(updateDir) Then
                     Directory.CreateDirectory(updateDir)
                 End If
-                Dim releaseType As Boolean = True
-                Utilities.Download(BaseUrl, name, updateFilePath, releaseType)
+                Utilities.Download(BaseUrl, name, updateFilePath, True)
                 Dim pList = New solvodexList
                 pList.Add(software)
                 xIO.Process_Start(updateFilePath, pList.ToJoin(" "), "", 30000, False)

@@ -124,7 +124,7 @@ Public NotInheritable Class xThreeByteAscii
         _sigPtData.numPoints = PtCount
         _sigPtData.bounds.left = left
         _sigPtData.bounds.top = top
-        _sigPtData.bounds.right = CInt(right + left)
+        _sigPtData.bounds.right = right + left
         _sigPtData.bounds.bottom = bottom + top
 
         If Crop Then Call xThreeByteAscii.Crop()

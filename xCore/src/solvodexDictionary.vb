@@ -351,8 +351,7 @@ Public Class solvodexDictionary
                 ElseIf GetType(ISerializable).IsAssignableFrom(Field.FieldType) Then
                   Dim obj As ISerializable = DirectCast(Activator.CreateInstance(Field.FieldType), ISerializable)
                   obj.Deserialize(Item.Value)
-                  Dim rg = CType(obj, Object)
-                  Field.SetValue(Destination, rg)
+                  Field.SetValue(Destination, obj)
                 Else
                   Field.SetValue(Destination, Nz(Item.Value, ""))
                 End If

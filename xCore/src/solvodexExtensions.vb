@@ -735,8 +735,8 @@ Public Module solvodexExtensions
     <Extension()>
     Public Function ToHash_SHA256(Text As String, Password As Byte()) As String
         Dim Bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(Text)
-        Dim SHA256 As New HMACSHA256(Password)
-        Dim Hash As Byte() = SHA256.ComputeHash(Bytes)
+        Dim HMAC As New HMACSHA256(Password)
+        Dim Hash As Byte() = HMAC.ComputeHash(Bytes)
         Dim sb As New System.Text.StringBuilder()
         For Each value As Byte In Hash
             sb.Append(value.ToString("x2"))
@@ -831,9 +831,9 @@ Public Module solvodexExtensions
         Try
             Dim NewEnumItem As New T
             If TryToEnumItem(Name, NewEnumItem) Then Return NewEnumItem '' Return Enum Item
-            Dim Ass As Object() = GetType(T).GetCustomAttributes(GetType(xEnumValueIfNotFound), False)
-            If Ass.Count > 0 Then '' Return Enum Item or ValueIfNotFound (if specified in Enum definitions)
-                Return DirectCast(Ass.First, xEnumValueIfNotFound).Value
+            Dim Attributes As Object() = GetType(T).GetCustomAttributes(GetType(xEnumValueIfNotFound), False)
+            If Attributes.Count > 0 Then '' Return Enum Item or ValueIfNotFound (if specified in Enum definitions)
+                Return DirectCast(Attributes.First, xEnumValueIfNotFound).Value
             Else '' If ValueIfNotFound is not specified then return error
                 Return ToEnumItem(Of T)(Name)
             End If
@@ -1177,22 +1177,22 @@ Public Module solvodexExtensions
 
     <Extension()>
     Public Function IsNonSerialized(ByVal Field As System.Reflection.MemberInfo) As Boolean
-        Dim Ass As xNonSerialized() = Field.GetCustomAttributes(GetType(xNonSerialized), True)
-        If Ass Is Nothing OrElse Ass.Count = 0 Then Return False
+        Dim Attributes As xNonSerialized() = Field.GetCustomAttributes(GetType(xNonSerialized), True)
+        If Attributes Is Nothing OrElse Attributes.Count = 0 Then Return False
         Return True
     End Function
 
     <Extension()>
     Public Function IsEnumAsString(ByVal Field As System.Reflection.MemberInfo) As Boolean
-        Dim Ass As xEnumAsString() = Field.GetCustomAttributes(GetType(xEnumAsString), True)
-        If Ass Is Nothing OrElse Ass.Count = 0 Then Return False
+        Dim Attributes As xEnumAsString() = Field.GetCustomAttributes(GetType(xEnumAsString), True)
+        If Attributes Is Nothing OrElse Attributes.Count = 0 Then Return False
         Return True
     End Function
 
     <Extension()>
     Public Function IsEnumAsInt(ByVal Field As System.Reflection.MemberInfo) As Boolean
-        Dim Ass As xEnumAsInt() = Field.GetCustomAttributes(GetType(xEnumAsInt), True)
-        If Ass Is Nothing OrElse Ass.Count = 0 Then Return False
+        Dim Attributes As xEnumAsInt() = Field.GetCustomAttributes(GetType(xEnumAsInt), True)
+        If Attributes Is Nothing OrElse Attributes.Count = 0 Then Return False
         Return True
     End Function
 

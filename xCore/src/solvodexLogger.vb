@@ -103,12 +103,12 @@ Public Class solvodexLogger
 
     <DebuggerStepThrough>
     Public Function GetKnownMethodName(ByVal frameIndex As Integer) As String
-        Dim lamdaSteps = {"MoveNext"}
+        Dim lambdaSteps = {"MoveNext"}
         Dim Frames As New List(Of String)
         Dim st = New StackTrace
         Do
             Frames.Add(st.GetFrame(frameIndex + 1 + Frames.Count).GetMethod.Name)
-        Loop Until Frames.Last.NotIn(lamdaSteps)
+        Loop Until Frames.Last.NotIn(lambdaSteps)
         Frames.Reverse()
         Return Frames.ToJoin(":")
     End Function

@@ -83,7 +83,7 @@ Public Module xIO
                     .RedirectStandardError = True
                     .ErrorDialog = False
                 End With
-                AddHandler MyProcess.OutputDataReceived, AddressOf MyOutput.StanderOutputHandler
+                AddHandler MyProcess.OutputDataReceived, AddressOf MyOutput.StandardOutputHandler
                 AddHandler MyProcess.ErrorDataReceived, AddressOf MyOutput.ErrorHandler
                 MyProcess.Start()
                 If Not IgnoreOutput Then
@@ -96,7 +96,7 @@ Public Module xIO
                     MyProcess.WaitForExit()
                 End If
                 MyProcess.Close()
-                RemoveHandler MyProcess.OutputDataReceived, AddressOf MyOutput.StanderOutputHandler
+                RemoveHandler MyProcess.OutputDataReceived, AddressOf MyOutput.StandardOutputHandler
                 RemoveHandler MyProcess.ErrorDataReceived, AddressOf MyOutput.ErrorHandler
             End Using
             Logger.Log("MyOutput: " & MyOutput.Text.ToString())
@@ -158,7 +158,7 @@ Public Module xIO
     Private Class Output
         Public Text As New System.Text.StringBuilder
 
-        Public Sub StanderOutputHandler(ByVal Sender As Object, ByVal e As DataReceivedEventArgs)
+        Public Sub StandardOutputHandler(ByVal Sender As Object, ByVal e As DataReceivedEventArgs)
             'Collect the command output.
             Try
                 Logger.Log("Enter")
@@ -345,7 +345,7 @@ Public Module xIO
             For Each baseaddress As IPAddress In addresses
                 Dim bytes As Byte() = baseaddress.GetAddressBytes()
                 For ip As Byte = 0 To 254
-                    bytes(bytes.Length - 1) = CByte(ip)
+                    bytes(bytes.Length - 1) = ip
                     ret.Add(New IPAddress(bytes))
                 Next
             Next

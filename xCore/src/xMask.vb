@@ -124,13 +124,13 @@ Public Module xMask
     End Function
 
     Private Function DictToXML(Dict As solvodexDictionary) As String
-        Dim SB As String = ""
+        Dim Xml As String = ""
 
         For Each kvp As KeyValuePair(Of String, String) In Dict
-            SB += F("<{0}>{1}</{0}>", kvp.Key, kvp.Value)
+            Xml += F("<{0}>{1}</{0}>", kvp.Key, kvp.Value)
         Next
 
-        Return SB
+        Return Xml
     End Function
 
     Friend Function MaskDynamic(ByVal value As String) As String
@@ -166,7 +166,7 @@ Public Module xMask
                         Dim LeftAllowChars As Integer = 6
 
                         If Nz(Data(key), "").Length > LeftAllowChars Then
-                            Data(key) = Nz(Data(key), "").xLeft(6) & MaskString(Nz(Data(key), "").xRight(Nz(Data(key), "").Length - 6))
+                            Data(key) = Nz(Data(key), "").xLeft(LeftAllowChars) & MaskString(Nz(Data(key), "").xRight(Nz(Data(key), "").Length - LeftAllowChars))
                         Else
                             Data(key) = MaskString(Nz(Data(key), ""))
                         End If

@@ -206,41 +206,41 @@ Public Module solvodexCoreF
     Public Function PointsToBitmap(Points As String) As Drawing.Bitmap
         Try
             Using pen As New Drawing.Pen(Drawing.Color.Black, 2)
-            Dim BotmapWidth As Int32 = 100
-            Dim BotmapHeight As Int32 = 100
+            Dim BitmapWidth As Int32 = 100
+            Dim BitmapHeight As Int32 = 100
 
             Dim ArrClickPts As String() = Points.Split(New Char() {"^"})
 
             For Each Pt In ArrClickPts
                 If Pt <> "~" Then
                     Dim ArrCoord As String() = Pt.Split(New Char() {","})
-                    If NzInt(ArrCoord(0), 0) > BotmapWidth Then
-                        BotmapWidth = NzInt(ArrCoord(0), 0)
+                    If NzInt(ArrCoord(0), 0) > BitmapWidth Then
+                        BitmapWidth = NzInt(ArrCoord(0), 0)
                     End If
-                    If NzInt(ArrCoord(1), 0) > BotmapHeight AndAlso NzInt(ArrCoord(1), 0) < 65535 Then
-                        BotmapHeight = NzInt(ArrCoord(1), 0)
+                    If NzInt(ArrCoord(1), 0) > BitmapHeight AndAlso NzInt(ArrCoord(1), 0) < 65535 Then
+                        BitmapHeight = NzInt(ArrCoord(1), 0)
                     End If
                 End If
             Next
 
-            Dim Bm As New Drawing.Bitmap(BotmapWidth + 1, BotmapHeight + 1)
+            Dim Bm As New Drawing.Bitmap(BitmapWidth + 1, BitmapHeight + 1)
             Using Gr As Drawing.Graphics = Drawing.Graphics.FromImage(Bm)
             Gr.Clear(System.Drawing.Color.White)
 
-            Dim aingArray As New List(Of System.Drawing.Point)()
+            Dim LinePoints As New List(Of System.Drawing.Point)()
             For Each Pt In Points.Split(New Char() {"^"})
                 Dim ArrCoord As String() = Pt.Split(New Char() {","})
                 If Pt = "0,65535" OrElse Pt = "~" Then '* Blank Coordinates - End Of Line
-                    If aingArray.Count <> 0 Then
-                        If aingArray.Count = 1 Then
-                            aingArray.Add(New System.Drawing.Point(aingArray(0).X + 1, aingArray(0).Y + 1))
+                    If LinePoints.Count <> 0 Then
+                        If LinePoints.Count = 1 Then
+                            LinePoints.Add(New System.Drawing.Point(LinePoints(0).X + 1, LinePoints(0).Y + 1))
                         End If
-                        Gr.DrawLines(pen, aingArray.ToArray)
-                        aingArray.Clear()
+                        Gr.DrawLines(pen, LinePoints.ToArray)
+                        LinePoints.Clear()
                     End If
                 Else
 
-                    aingArray.Add(New System.Drawing.Point(NzInt(ArrCoord(0), 0), NzInt(ArrCoord(1), 0)))
+                    LinePoints.Add(New System.Drawing.Point(NzInt(ArrCoord(0), 0), NzInt(ArrCoord(1), 0)))
 
                 End If
             Next Pt

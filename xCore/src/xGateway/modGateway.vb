@@ -57,9 +57,9 @@ Namespace xCore.xGateway
 
             Private Const xGatewayURL_OB_CDN As String = "http://ob-cdn.belvilix.com/"
 
-            Private Const xGatewayURL_OB1_59433 As String = "https://ob1.belvilix.com:59443/"
+            Private Const xGatewayURL_OB1_59443 As String = "https://ob1.belvilix.com:59443/"
 
-            Private Const xGatewayURL_OB2_59433 As String = "https://ob2.belvilix.com:59443/"
+            Private Const xGatewayURL_OB2_59443 As String = "https://ob2.belvilix.com:59443/"
 
             Private Const xGatewayURL_STG1_59433 As String = "https://stg1.belvilix.com:59433/"
 
@@ -141,7 +141,7 @@ Namespace xCore.xGateway
 		Public Function UrlGatewayTls1() As String
 				Select Case DataEnvironment
 					Case Else
-                    Return xGatewayURL_OB1_59433 + "gateway"
+                    Return xGatewayURL_OB1_59443 + "gateway"
             End Select
 		End Function
 
@@ -193,13 +193,13 @@ Namespace xCore.xGateway
 				Select Case webServer
 				Case eHost.X1
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-                            Return xGatewayURL_OB1_59433 & path
+                            Return xGatewayURL_OB1_59443 & path
                         Else
                             Return xGatewayURL_X2 & path
                     End If
             Case eHost.X2
                 If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-                    Return xGatewayURL_OB1_59433 & path
+                    Return xGatewayURL_OB1_59443 & path
                 Else
                     Return xGatewayURL_X2 & path
                 End If
@@ -211,13 +211,13 @@ Namespace xCore.xGateway
                     Return xGatewayURL_STG1_61443 & path
                 Case eHost.B1
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-						Return xGatewayURL_OB2_59433 & path
+						Return xGatewayURL_OB2_59443 & path
 					Else
 							Return xGatewayURL_B1 & path
 					End If
 				Case eHost.W5, eHost.W8
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-						Return xGatewayURL_OB2_59433 & path
+						Return xGatewayURL_OB2_59443 & path
 					Else
 						Return xGatewayURL_W8 & path
 					End If
@@ -239,21 +239,21 @@ Namespace xCore.xGateway
 
                 Case eHost.E2
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-						Return xGatewayURL_OB2_59433 & path
+						Return xGatewayURL_OB2_59443 & path
 					Else
 						Return xGatewayURL_E2 & path
 					End If
 
 				Case eHost.W2
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-						Return xGatewayURL_OB1_59433 & path
+						Return xGatewayURL_OB1_59443 & path
 					Else
 						Return xGatewayURL_W2 & path
 					End If
 
 				Case eHost.W2S
 					If Framework() = "v4.0" AndAlso Not TryConfigureTls12() Then
-						Return xGatewayURL_OB1_59433 & path
+						Return xGatewayURL_OB1_59443 & path
 					Else
 						Return xGatewayURL_W2S & path
 					End If
