@@ -89,7 +89,11 @@ Friend Module Harness
 
     ''' <summary>Waits for a window of that title (a pattern), focuses it, types the text and presses the keys.</summary>
     Friend Sub TypeInto(Title As String, Text As String, ParamArray Keys As String())
-        Dim Window = XDo($"search --sync --onlyvisible --name ""^{Title}$""").Split(ChrW(10)).Last
+        ' A search can end empty at once when a window closes while it runs: search again until 30 s are up.
+        Dim Window = "", Deadline = Date.Now.AddSeconds(30)
+        Do
+            Window = XDo($"search --sync --onlyvisible --name ""^{Title}$""").Split(ChrW(10)).Last
+        Loop While Window = "" AndAlso Date.Now < Deadline
         If Window = "" Then Throw New Exception("No window: " & Title)
         Threading.Thread.Sleep(500)
         XDo($"windowfocus --sync {Window}")
