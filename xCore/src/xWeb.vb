@@ -158,7 +158,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If ex.Status <> WebExceptionStatus.NameResolutionFailure Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -188,7 +188,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -216,7 +216,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     f.Invoke(True)
@@ -243,7 +243,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -292,7 +292,7 @@ Public Module xWeb
                 ElseIf UseAlternateIP = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & AlternateIP)
                     Return f.Invoke(True)
@@ -321,7 +321,7 @@ Public Module xWeb
                 ElseIf useAlternateIP = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & alternateIP)
                     Return f.Invoke(True)
@@ -412,7 +412,7 @@ Public Module xWeb
                 ElseIf useAlternateIp = True Then
                     Throw
                 Else
-                    If Not (TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure) Then Throw
+                    If Not IsNameResolutionFailure(ex) Then Throw
                     Logger.Log("DNS Error: " & ex.Message)
                     Logger.Log("DNS Fallback to IP: " & alternateIp)
                     Return funcExecute(client, True)
@@ -431,6 +431,10 @@ Public Module xWeb
 
 
 #Region "Private DNS Helpers"
+
+    Private Function IsNameResolutionFailure(ex As Exception) As Boolean
+        Return TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Status = WebExceptionStatus.NameResolutionFailure
+    End Function
 
     Private Function DetermineUrl(url As String, alternateIP As String, useAlternateIP As Boolean) As String
         Try
