@@ -14,7 +14,6 @@ Public Class frmInstaller
     Private MyFormClosed As Boolean = False
     Private AskToCancel As Boolean = True
     Private ChangeListener As Task
-    Private StepDirection As Integer = 1
 #End Region
 #Region "Properties"
 
@@ -75,12 +74,10 @@ Public Class frmInstaller
     Public Sub NavigateBack()
         CurrentStepPanel.Controls.Remove(CurrentStep)
         CurrentStepNumber -= 1
-        StepDirection = -1
-        DisplayCurrentStepPanel()
-        StepDirection = 1
+        DisplayCurrentStepPanel(-1)
     End Sub
 
-    Private Sub DisplayCurrentStepPanel()
+    Private Sub DisplayCurrentStepPanel(Optional StepDirection As Integer = 1)
         Do While Not CurrentStep.Setup()
             If CurrentStep.GoToLastStep Then
                 NavigateToLastStep()
