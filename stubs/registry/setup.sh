@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Stand-in for the Windows registry values that the Updater (Updater) reads on a real machine: seeds Mono's
+# Stand-in for the Windows registry values that the Updater reads on a real machine: seeds Mono's
 # registry (as root: /etc/mono/registry) through Mono's own Microsoft.Win32.Registry, with Mono's C# shell.
 #  - .NET Framework 4.8 setup keys: Utilities.CLR4Installed (NDP\v*\<profile> Version 4.x) and
 #    xIO_F.GetLatestDotNetVersion (NDP\v4\Full Release >= 528040 -> "net48").
