@@ -290,7 +290,7 @@ Public Class DownloadingPanel
                 AddDownloadInfo("Error: Unable to unregister")
                 If MessageBox.Show("Unable to unregister" & vbNewLine & "Continue?", "Updater", _
                                    MessageBoxButtons.YesNo, MessageBoxIcon.Error) = DialogResult.No Then
-                    Exit Sub
+                    Throw New Exception("Unable to unregister")
                 End If
             End If
 
@@ -312,6 +312,7 @@ Public Class DownloadingPanel
                 MessageBox.Show("Unable to register.", "Updater", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 AddDownloadInfo("Error: Unable to register.")
                 UpdateDownloadProgress(0, "Error: Unable to register.")
+                Throw New Exception("Unable to register.")
             End If
 
             Thread.Sleep(250)

@@ -131,7 +131,7 @@ Public Class SetupRMSPanel
             Else
                 AddSetupInfo("Error: Unable to unregister")
                 If MessageBox.Show("Unable to unregister" & vbNewLine & "Continue?", "Updater", MessageBoxButtons.YesNo, MessageBoxIcon.Error) = DialogResult.No Then
-                    Exit Sub
+                    Throw New Exception("Unable to unregister")
                 End If
             End If
 
@@ -146,6 +146,7 @@ Public Class SetupRMSPanel
                 MessageBox.Show("Unable to register.", "Updater", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 AddSetupInfo("Error: Unable to register.")
                 UpdateSetupProgress(33, "Error: Unable to register.")
+                Throw New Exception("Unable to register.")
             End If
             Thread.Sleep(250)
 

@@ -134,6 +134,16 @@ Friend Module Harness
         End Using
     End Sub
 
+    ''' <summary>RegAsm is Windows-only: puts one that refuses where Process_Start (Mono reads "\" as "/") finds "C:\Windows\...\RegAsm" from Dir.</summary>
+    Friend Sub RefusingRegAsm(Dir As String)
+        For Each Framework In {"Framework", "Framework64"}
+            Dim Folder = Path.Combine(Dir, "C:", "Windows", "Microsoft.NET", Framework, "v4.0.30319")
+            Directory.CreateDirectory(Folder)
+            File.WriteAllText(Path.Combine(Folder, "RegAsm"), "#!/bin/sh" & vbLf & "echo RegAsm : error RA0000 : refused" & vbLf)
+        Next
+        Shell(Dir, "chmod +x C:/Windows/Microsoft.NET/*/*/RegAsm")
+    End Sub
+
     Friend Function WaitFor(Condition As Func(Of Boolean), Optional Seconds As Integer = 30) As Boolean
         Dim Until = Date.Now.AddSeconds(Seconds)
         Do Until Condition() OrElse Date.Now > Until

@@ -102,13 +102,16 @@ Public Class JobTests
         Directory.CreateDirectory(Path.Combine(Root, "C:", "DalsafenPOS"))
         ResetHooks()
         SetLastDownloadLocation("dalsafenrms", Nothing)
+        RefusingRegAsm(Install)
         Dim Seen = Run(Root, Exe, {"dalsafenrms"},
                        "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "DownloadingPanel.NextBtn",
-                       "SetupRMSPanel.StartRetrySetupBtn", "SetupRMSPanel.NextBtn?",
+                       "SetupRMSPanel.StartRetrySetupBtn", "msg:No", "SetupRMSPanel.NextBtn?",
+                       "SetupRMSPanel.StartRetrySetupBtn=Retry", "msg:Yes", "msg:OK", "SetupRMSPanel.NextBtn?",
                        "SetupRMSPanel.RegisterRMSCB=off", "SetupRMSPanel.StartRetrySetupBtn=Retry", "SetupRMSPanel.NextBtn",
                        "InstallationCompletedPanel.RunProgramChkBox=off", "InstallationCompletedPanel.CancelFinishBtn=Finish")
-        ' RegAsm is Windows-only: registering fails and Next stays off until the step runs without it.
-        Assert.Equal({"NextBtn: Enabled=False Visible=True Text=Next"}, Seen)
+        ' Stopping at the failed unregistering, or failing to register, fails the step: Next stays off until it runs without registering.
+        Dim Unregister = "msg: Unable to unregister" & vbNewLine & "Continue?", NextOff = "NextBtn: Enabled=False Visible=True Text=Next"
+        Assert.Equal({Unregister, NextOff, Unregister, "msg: Unable to register.", NextOff}, Seen)
         Assert.Equal("3", Reg("get", "HKLM\" & Hooks, "Count"))
         Assert.Equal({"DalsafenRMS.Receipt", "DalsafenRMS.Payment", "DalsafenRMS.InitializeTransaction"},
                      {"000", "001", "002"}.Select(Function(K) Reg("get", $"HKLM\{Hooks}\{K}", "ObjectName")))
@@ -260,6 +263,15 @@ Public Class JobTests
         Assert.Equal("NextBtn: Enabled=False Visible=True Text=Next", Seen(1))
         Assert.Contains("Error: Unable to register", Seen(2))
         Assert.Equal("msg: Are you sure you want to exit the setup?", Seen(3))
+
+        ' A RegAsm that refuses: stopping at the failed unregistering, or failing to register, fails the step too.
+        Root = NewRoot()
+        RefusingRegAsm(Path.Combine(Root, "PaymentEngine"))
+        Seen = Run(Root, Path.Combine(Root, "PaymentEngine", "Updater"), {"paymentengine"},
+                   "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "msg:No", "DownloadingPanel.NextBtn?",
+                   "DownloadingPanel.StartDownloadBtn=Retry", "msg:Yes", "msg:OK", "DownloadingPanel.NextBtn?", "DownloadingPanel.CancelFinishBtn", "msg:Yes")
+        Dim Unregister = "msg: Unable to unregister" & vbNewLine & "Continue?", NextOff = "NextBtn: Enabled=False Visible=True Text=Next"
+        Assert.Equal({Unregister, NextOff, Unregister, "msg: Unable to register.", NextOff, "msg: Are you sure you want to exit the setup?"}, Seen)
     End Sub
 
     <Fact>
