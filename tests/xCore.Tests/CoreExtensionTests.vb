@@ -60,9 +60,11 @@ Public Class CoreExtensionTests
 
     <Fact>
     Public Sub Strings_CutCleanCompare()
-        Assert.Equal({"bcd", "ef", "abcdef", "b", "", "1.5", "a_b_c.txt", "a-a.a", "a,b"}, {"abcdef".xMid(2, 3), "abcdef".xRight(2), "abcdef".xRight(10), "a[b]c".BetweenString("[", "]"), "a[b".BetweenString("[", "]"),
-            "1.5a".RemoveNonNumerics(True), "a/b:c.txt".ConformFileName("_"), "a.a.a".xReplaceFirst(".", "-"), "a, b,a".RemoveDuplicates(",")})
+        Assert.Equal({"bcd", "ef", "abcdef", "b", "", "1.5", "a_b_c.txt", "a-a.a", "abc", "a,b"}, {"abcdef".xMid(2, 3), "abcdef".xRight(2), "abcdef".xRight(10), "a[b]c".BetweenString("[", "]"), "a[b".BetweenString("[", "]"),
+            "1.5a".RemoveNonNumerics(True), "a/b:c.txt".ConformFileName("_"), "a.a.a".xReplaceFirst(".", "-"), "abc".xReplaceFirst(".", "-"), "a, b,a".RemoveDuplicates(",")})
         Assert.True("Visa".In("AMEX", "visa"))
+        Assert.True({"a", "b", "c"}.ToList.ContainsAll("a"))
+        Assert.False({"a", "b", "c"}.ToList.ContainsAll("a", "d"))
         Assert.Equal({True, True, True, False}, {"", "0", "false", "x"}.Select(Function(s) s.IsEmptyZeroFalse))
         Assert.Equal("f7bc83f430538424b13298e6aa6fb143ef4d59a14946175997479dbc2d1a3cd8", "The quick brown fox jumps over the lazy dog".ToHash_SHA256("key".GetBytes))
     End Sub
@@ -72,6 +74,7 @@ Public Class CoreExtensionTests
         Assert.Equal("{""A"":1}", solvodexExtensions.ToJSON(CObj(New With {.A = 1, .B = CStr(Nothing), .C = 0})))
         Assert.Equal(2, DeserializeJSON(Of Dictionary(Of String, Integer))("{""a"":2}")("a"))
         Assert.Equal("a_b=1&a_c=2&d=x", DeserializeJsonToDictionary("{""a"":{""b"":""1"",""c"":2},""d"":"" x ""}").ToString)
+        Assert.Equal("[1,2]", "{""a"":{""b"":[1,2]}}".DeserializeAndFlatten()("b"))
         Dim T = "{""id"":1,""amt"":""2.5""}{""id"":2,""amt"":""3""}".JsonToDataTable(Nothing, {"amt"})
         Assert.Equal(5.5D, T.AsEnumerable.Sum(Function(r) r.Field(Of Decimal)("amt")))
     End Sub
@@ -84,6 +87,7 @@ Public Class CoreExtensionTests
         Assert.Equal("&lt;a &amp; &apos;b&apos;&gt;", "<a & 'b'>".XmlEscape)
         Assert.Equal("<a & 'b'> &lt;", "&lt;a &amp; &apos;b&apos;&gt; &amp;lt;".XmlEscapeDecode)
         Assert.Equal("a=1&b=2", "<r><a>1</a><b>2</b></r>".XMLToDictionary.ToString)
+        Assert.Equal("<a>1 &lt; 2 &amp; 3</a>", DictionaryToXML(New solvodexDictionary("a", "1 < 2 & 3")))
         Assert.Equal("a=1&a_1=2", "<r><a>1</a><g><a>2</a></g></r>".XMLToDictionary_AllDescendants(False).ToString)
     End Sub
 

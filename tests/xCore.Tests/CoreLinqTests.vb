@@ -10,10 +10,12 @@ Public Class CoreLinqTests
         Sales.Columns.Add("Till", GetType(Integer))
         Sales.Columns.Add("Amount", GetType(Decimal))
         Sales.Columns.Add("Qty", GetType(Integer))
-        Sales.Rows.Add("b", "card", 1, 2.5D, 1)
-        Sales.Rows.Add("a", "cash", 1, 1D, 2)
-        Sales.Rows.Add("b", "card", 2, 3D, 3)
-        Sales.Rows.Add("a", "cash", 1, 4D, 4)
+        Sales.Columns.Add("Tag")
+        Sales.Rows.Add("b", "card", 1, 2.5D, 1, "t")
+        Sales.Rows.Add("a", "cash", 1, 1D, 2, "t")
+        Sales.Rows.Add("b", "card", 2, 3D, 3, "t")
+        Sales.Rows.Add("a", "cash", 1, 4D, 4, "t")
+        Sales.Rows.Add("a", "cash", 1, DBNull.Value, DBNull.Value, "t") ' empty amount and quantity cells
     End Function
 
     Private Shared Function Rows(T As IEnumerable(Of DataRow)) As String()
@@ -34,6 +36,7 @@ Public Class CoreLinqTests
         Assert.Equal({"a|5", "b|5.5"}, Rows(Sales.DatatableGroupBy_Sum("Shop", "Amount").AsEnumerable))
         Assert.Equal({"a|1|6", "b|1|1", "b|2|3"}, Rows(Sales.DatatableGroupBy_Sum("Shop", "Till", "Qty").AsEnumerable))
         Assert.Equal({"b|card|5.5", "a|cash|5"}, Rows(Sales.Select.DataRowsGroupBy_Sum("Shop", "Kind", "Amount")))
+        Assert.Equal({"a|cash|t|5", "b|card|t|5.5"}, Rows(Sales.DatatableGroupBy_Sum("Shop", "Kind", "Tag", "Amount").AsEnumerable))
     End Sub
 
     <Fact>

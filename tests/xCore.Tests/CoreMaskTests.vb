@@ -40,9 +40,9 @@ Public Class CoreMaskTests
 
     <Fact>
     Public Sub Xml_MasksTheNamedElements()
-        Dim Xml = "<r><cc>4111111111111111</cc><trk>B4111111111111111^A/B^2512101000?</trk><pin>1234</pin><n>12</n></r>"
+        Dim Xml = "<r><cc>4111111111111111</cc><trk>B4111111111111111^A/B^2512101000?</trk><e/><pin>1234</pin><n>12</n></r>"
         Dim Masked = XElement.Parse(MaskXML(New Dictionary(Of String, MaskType) From {{"cc", MaskType.CreditCard}, {"trk", MaskType.TrackData}, {"pin", MaskType.Numeric}}, Xml))
-        Assert.Equal({"411111xxxxxx1111", "B411111xxxxxx1111^A/B^2512101xxx?", "xxxx", "12"}, Masked.Elements.Select(Function(e) e.Value))
+        Assert.Equal({"411111xxxxxx1111", "B411111xxxxxx1111^A/B^2512101xxx?", "", "xxxx", "12"}, Masked.Elements.Select(Function(e) e.Value))
         Assert.Equal("##", XElement.Parse(MaskXML({"n"}, Xml)).Element("n").Value)
     End Sub
 

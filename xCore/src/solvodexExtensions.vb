@@ -606,6 +606,7 @@ Public Module solvodexExtensions
     Public Function xReplaceFirst(value As String, oldValue As String, newValue As String) As String
         If value = "" Then Return ""
         Dim Position As Integer = value.IndexOf(oldValue)
+        If Position < 0 Then Return value
         Return value.Remove(Position, oldValue.Length).Insert(Position, newValue)
     End Function
 
@@ -1537,7 +1538,7 @@ Public Module solvodexExtensions
                     FillDictionaryFromJToken(Dict, prop.Value, prop.Name)
                 Next
             Else
-                Dict.Add(Prefix, Nz(CType(Token, JValue).Value, ""))
+                Dict.Add(Prefix, If(Token.Type = JTokenType.Array, Token.ToString(Formatting.None), Nz(CType(Token, JValue).Value, "")))
             End If
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex)
@@ -1646,7 +1647,7 @@ Public Module solvodexExtensions
     Public Function DictionaryToXML(Data As solvodexDictionary) As String
         Dim myResult As String = ""
         For Each KVP As KeyValuePair(Of String, String) In Data
-            myResult &= F("<{0}>{1}</{0}>", KVP.Key, KVP.Value)
+            myResult &= F("<{0}>{1}</{0}>", KVP.Key, XmlEscape(Nz(KVP.Value)))
         Next
         Return myResult
     End Function
@@ -1767,8 +1768,8 @@ Public Module solvodexExtensions
     <Extension()>
     Public Function ContainsAll(Of T)(source As List(Of T), ParamArray list As T()) As Boolean
         If source Is Nothing Then Return False
-        For Each item As T In source
-            If list.Contains(item) = False Then Return False
+        For Each item As T In list
+            If source.Contains(item) = False Then Return False
         Next
         Return True
     End Function

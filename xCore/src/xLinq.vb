@@ -49,7 +49,7 @@ Public Module xLinq
                              Group MyRow By GroupedRow = MyRow.Field(Of String)(GroupByColumn_String), _
                                             GroupByCol_2 = MyRow.Field(Of Integer)(GroupByColumn2_Integer) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Integer)(SumColumn_Integer)), GroupByCol_2, ProductGroups
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Integer?)(SumColumn_Integer)), GroupByCol_2, ProductGroups
 
 
 
@@ -81,7 +81,7 @@ Public Module xLinq
                                             GroupByCol_2 = MyRow.Field(Of String)(GroupByColumn2_String), _
                                             GroupByCol_3 = MyRow.Field(Of String)(GroupByColumn3_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, ProductGroups
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, ProductGroups
 
         If Results IsNot Nothing Then
             For Each calc In Results
@@ -108,9 +108,9 @@ Public Module xLinq
         Dim Results = From MyRow In DT.AsEnumerable() _
                             Group MyRow By GroupByColumn = MyRow.Field(Of String)(GroupByColumn_String) _
  Into ProductGroups = Group Select GroupedRow = GroupByColumn, _
- SumColumn1 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn1_Decimal)), _
- SumColumn2 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn2_Decimal)), _
-  SumColumn3 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn3_Decimal))
+ SumColumn1 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn1_Decimal)), _
+ SumColumn2 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn2_Decimal)), _
+  SumColumn3 = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn3_Decimal))
 
 
         If Results IsNot Nothing Then
@@ -143,7 +143,7 @@ Public Module xLinq
                                             GroupByCol_3 = MyRow.Field(Of String)(GroupByColumn3_String), _
                                             GroupByCol_4 = MyRow.Field(Of String)(GroupByColumn4_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, GroupByCol_4, ProductGroups
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, GroupByCol_4, ProductGroups
 
         If Results IsNot Nothing Then
             For Each calc In Results
@@ -190,7 +190,7 @@ Public Module xLinq
                                             GroupByCol_8 = MyRow.Field(Of String)(GroupByColumn8_String), _
                                             GroupByCol_9 = MyRow.Field(Of String)(GroupByColumn9_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), _
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), _
         GroupByCol_2, GroupByCol_3, GroupByCol_4, GroupByCol_5, _
         GroupByCol_6, GroupByCol_7, GroupByCol_8, GroupByCol_9, ProductGroups
 
@@ -246,7 +246,7 @@ Public Module xLinq
                                             GroupByCol_9 = MyRow.Field(Of String)(GroupByColumn9_String), _
                                             GroupByCol_10 = MyRow.Field(Of String)(GroupByColumn10_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), _
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), _
             GroupByCol_2, GroupByCol_3, GroupByCol_4, GroupByCol_5, _
         GroupByCol_6, GroupByCol_7, GroupByCol_8, GroupByCol_9, _
         GroupByCol_10, ProductGroups
@@ -398,7 +398,7 @@ Public Module xLinq
                              Group MyRow By GroupedRow = MyRow.Field(Of String)(GroupByColumn_String), _
                                             GroupByCol_2 = MyRow.Field(Of String)(GroupByColumn2_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), GroupByCol_2, ProductGroups
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), GroupByCol_2, ProductGroups
 
 
         If Results IsNot Nothing Then
@@ -429,7 +429,7 @@ Public Module xLinq
                                             GroupByCol_2 = MyRow.Field(Of String)(GroupByColumn2_String), _
                                             GroupByCol_3 = MyRow.Field(Of String)(GroupByColumn3_String) _
         Into ProductGroups = Group Select GroupedRow, _
-        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, ProductGroups
+        SumColumn = ProductGroups.Sum(Function(Row) Row.Field(Of Decimal?)(SumColumn_Decimal)), GroupByCol_2, GroupByCol_3, ProductGroups
 
 
         If Results IsNot Nothing Then

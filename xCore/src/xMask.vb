@@ -278,6 +278,7 @@ Public Module xMask
                                 Case Else
                                     CurMaskType = MaskType.None
                             End Select
+                            If Reader.IsEmptyElement Then Writer.WriteEndElement()
                         Case XmlNodeType.Text
                             Dim newValue As String = Reader.Value
 
