@@ -43,6 +43,7 @@ Public Class CoreDictionaryTests
         Assert.Equal("x y&z", NVC("B"))
         Assert.Equal("a=1&b=x+y%26z&flag=3&zero=0", NVC.ToDictionary(False, True).ToString)
         Assert.Null(New NameValueCollection().ToDictionary)
+        Assert.Equal("b=1", New NameValueCollection From {{Nothing, "flag"}, {"B", "1"}}.ToDictionary(True, True).ToString)
     End Sub
 
     <Fact>

@@ -72,11 +72,13 @@ Public Class CoreExtensionTests
     <Fact>
     Public Sub Json_WriteReadFlattenAndTabulate()
         Assert.Equal("{""A"":1}", solvodexExtensions.ToJSON(CObj(New With {.A = 1, .B = CStr(Nothing), .C = 0})))
+        Assert.Equal("{""Name"":""a""}", New Item With {.Name = "a"}.ToJSON(Newtonsoft.Json.NullValueHandling.Ignore, Newtonsoft.Json.DefaultValueHandling.Ignore, True))
         Assert.Equal(2, DeserializeJSON(Of Dictionary(Of String, Integer))("{""a"":2}")("a"))
         Assert.Equal("a_b=1&a_c=2&d=x", DeserializeJsonToDictionary("{""a"":{""b"":""1"",""c"":2},""d"":"" x ""}").ToString)
         Assert.Equal("[1,2]", "{""a"":{""b"":[1,2]}}".DeserializeAndFlatten()("b"))
         Dim T = "{""id"":1,""amt"":""2.5""}{""id"":2,""amt"":""3""}".JsonToDataTable(Nothing, {"amt"})
         Assert.Equal(5.5D, T.AsEnumerable.Sum(Function(r) r.Field(Of Decimal)("amt")))
+        Assert.Equal(GetType(Integer), {New With {.Qty = New Integer?(1)}}.ToList.JsonToDataTable.Columns("Qty").DataType)
     End Sub
 
     <Fact>
@@ -98,9 +100,10 @@ Public Class CoreExtensionTests
         T.Columns.Add("Amount", GetType(Decimal))
         T.Rows.Add("Pen ""blue""", 1234.5D)
         T.Rows.Add("Ink", 2D)
+        T.Rows.Add("Cap", 0D)
         Dim Lines = Function(s As String) s.Replace(vbCr, "").TrimEnd(ChrW(10)).Split(ChrW(10))
-        Assert.Equal({"Name,Amount", """Pen """"blue"""""",""1234.5""", """Ink"",""2"""}, Lines(T.ToCSV))
-        Assert.Equal({"+----------+-------+", "|Name      |Amount |", "+----------+-------+", "|Pen ""blue""|1,234.5|", "|Ink       |      2|", "+----------+-------+"}, Lines(T.ToTextTable(True)))
+        Assert.Equal({"Name,Amount", """Pen """"blue"""""",""1234.5""", """Ink"",""2""", """Cap"",""0"""}, Lines(T.ToCSV))
+        Assert.Equal({"+----------+-------+", "|Name      |Amount |", "+----------+-------+", "|Pen ""blue""|1,234.5|", "|Ink       |      2|", "|Cap       |      0|", "+----------+-------+"}, Lines(T.ToTextTable(True)))
     End Sub
 
     <Fact>

@@ -33,6 +33,13 @@ Public Class CoreHelperTests
         Assert.Equal({#1/2/2000#, #6/8/2021#, #1/2/1970#}, {NzDate("0000-00-00", #1/2/2000#), NzDate("2021-06-08"), EpochToDate(Epoch(#1/2/1970#))})
         Assert.Equal({#1/15/2021 7:00:00 AM#, #7/15/2021 8:00:00 AM#}, {UtcToEastern(#1/15/2021 12:00:00 PM#), UtcToEastern(#7/15/2021 12:00:00 PM#)})
         Assert.InRange(NowEastern(), Date.UtcNow.AddHours(-6), Date.UtcNow.AddHours(-3))
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI") ' "." between hours and minutes
+        Try
+            Assert.Equal("2021-06-08T10:30:00", #6/8/2021 10:30:00 AM#.ToISO8601(True, False))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

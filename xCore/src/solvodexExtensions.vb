@@ -1021,7 +1021,7 @@ Public Module solvodexExtensions
     Public Function ToTextTable(This As DataTable, AddCommasForNumericColumns As Boolean) As String
         '' Adds commas to numeric columns and pads text columns to column length
         Dim GetNumberFormatString As Func(Of Decimal, String) = Function(Num As Decimal) As String
-                                                                    Dim FormatString As String = "#,###"
+                                                                    Dim FormatString As String = "#,##0"
                                                                     Dim myBytes As Byte() = System.BitConverter.GetBytes(Decimal.GetBits(Num)(3))
                                                                     Dim DecimalLength As Byte = myBytes(2)
                                                                     If DecimalLength > 0 Then
@@ -1202,8 +1202,8 @@ Public Module solvodexExtensions
         If NVC.Count = 0 Then Return Nothing
         Dim myResult As New solvodexDictionary
         For Each Key As String In NVC.Keys
-            If KeyToLower Then Key = Key.ToLower
-            If ErrorOnDuplicate AndAlso myResult.ContainsKey(Key) Then Throw New Exception("Duplicate key - " & Key & " - exists.")
+            If KeyToLower Then Key = Key?.ToLower
+            If ErrorOnDuplicate AndAlso Not IsNullOrEmpty(Key) AndAlso myResult.ContainsKey(Key) Then Throw New Exception("Duplicate key - " & Key & " - exists.")
             If Not IsNullOrEmpty(Key) AndAlso Not myResult.ContainsKey(Key) Then myResult.Add(Key, NVC(Key))
         Next
         Return myResult
@@ -1424,7 +1424,7 @@ Public Module solvodexExtensions
         End Function
         Protected Overrides Function CreateProperty(member As System.Reflection.MemberInfo, memberSerialization As Newtonsoft.Json.MemberSerialization) As JsonProperty
             Dim prop As JsonProperty = MyBase.CreateProperty(member, memberSerialization)
-            If Options.IgnoreBlankProperties AndAlso prop.PropertyType = GetType(String) Then prop.ShouldSerialize = Function(instance) Not IsNullOrEmpty(instance.GetType().GetProperty(member.Name)?.GetValue(instance, Nothing))
+            If Options.IgnoreBlankProperties AndAlso prop.PropertyType = GetType(String) Then prop.ShouldSerialize = Function(instance) Not IsNullOrEmpty(prop.ValueProvider.GetValue(instance))
             Return prop
         End Function
     End Class
@@ -1590,7 +1590,7 @@ Public Module solvodexExtensions
         Dim dt As New DataTable()
         For i As Integer = 0 To props.Count - 1
             Dim prop As PropertyDescriptor = props(i)
-            dt.Columns.Add(prop.Name, prop.PropertyType)
+            dt.Columns.Add(prop.Name, If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType))
         Next
         Dim values As Object() = New Object(props.Count - 1) {}
         For Each item As T In data
@@ -1968,7 +1968,7 @@ Public Module solvodexExtensions
         Dim Format As String = String.Format("yyyy-MM-ddTHH:mm:ss{0}K", If(MillisecondPrecision > 0, "." & New String("f", MillisecondPrecision), ""))
         If Not WithSeparators Then Format = Format.Replace("-", "").Replace(":", "")
         If Not ShowTimezone Then Format = Format.Replace("K", "")
-        Return DateTime.ToString(Format)
+        Return DateTime.ToString(Format, System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     <Extension()>
