@@ -8,6 +8,9 @@ Imports Xunit
 Public Class JobTests
     Implements IDisposable
 
+    ' What the registration steps show when RegAsm refuses.
+    Private Const Unregister As String = "msg: Unable to unregister" & vbNewLine & "Continue?", NextOff As String = "NextBtn: Enabled=False Visible=True Text=Next"
+
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveRoots()
     End Sub
@@ -110,7 +113,6 @@ Public Class JobTests
                        "SetupRMSPanel.RegisterRMSCB=off", "SetupRMSPanel.StartRetrySetupBtn=Retry", "SetupRMSPanel.NextBtn",
                        "InstallationCompletedPanel.RunProgramChkBox=off", "InstallationCompletedPanel.CancelFinishBtn=Finish")
         ' Stopping at the failed unregistering, or failing to register, fails the step: Next stays off until it runs without registering.
-        Dim Unregister = "msg: Unable to unregister" & vbNewLine & "Continue?", NextOff = "NextBtn: Enabled=False Visible=True Text=Next"
         Assert.Equal({Unregister, NextOff, Unregister, "msg: Unable to register.", NextOff}, Seen)
         Assert.Equal("3", Reg("get", "HKLM\" & Hooks, "Count"))
         Assert.Equal({"DalsafenRMS.Receipt", "DalsafenRMS.Payment", "DalsafenRMS.InitializeTransaction"},
@@ -260,7 +262,7 @@ Public Class JobTests
                        "DownloadingPanel.StartDownloadBtn?", "DownloadingPanel.NextBtn?",
                        "DownloadingPanel.DownloadInfoTxtBox?", "DownloadingPanel.CancelFinishBtn", "msg:Yes")
         Assert.Equal("StartDownloadBtn: Enabled=True Visible=True Text=Retry", Seen(0))
-        Assert.Equal("NextBtn: Enabled=False Visible=True Text=Next", Seen(1))
+        Assert.Equal(NextOff, Seen(1))
         Assert.Contains("Error: Unable to register", Seen(2))
         Assert.Equal("msg: Are you sure you want to exit the setup?", Seen(3))
 
@@ -270,7 +272,6 @@ Public Class JobTests
         Seen = Run(Root, Path.Combine(Root, "PaymentEngine", "Updater"), {"paymentengine"},
                    "WelcomePanel.NextBtn", "DownloadSelectionPanel.NextBtn", "DownloadingPanel.StartDownloadBtn", "msg:No", "DownloadingPanel.NextBtn?",
                    "DownloadingPanel.StartDownloadBtn=Retry", "msg:Yes", "msg:OK", "DownloadingPanel.NextBtn?", "DownloadingPanel.CancelFinishBtn", "msg:Yes")
-        Dim Unregister = "msg: Unable to unregister" & vbNewLine & "Continue?", NextOff = "NextBtn: Enabled=False Visible=True Text=Next"
         Assert.Equal({Unregister, NextOff, Unregister, "msg: Unable to register.", NextOff, "msg: Are you sure you want to exit the setup?"}, Seen)
     End Sub
 
